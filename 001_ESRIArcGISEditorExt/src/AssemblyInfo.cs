@@ -8,3 +8,4 @@
 [assembly: System.Reflection.AssemblyProduct("Editor Extension Class Library\r\n(x64)")]
 [assembly: System.Reflection.AssemblyTitleAttribute("Editor Extension Class Library\r\n(x64)")]
 [assembly: System.Runtime.InteropServices.ImportedFromTypeLib("EditorExt")]
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("EditorExt.Tests")]

@@ -113,9 +113,7 @@ namespace ESRI.ArcGIS.EditorExt
         /// separate vtable entries on the same native object; keep both sets, since callers holding
         /// the interface reach only the explicit ones.
         /// </summary>
-        [MethodImpl(MethodImplOptions.InternalCall)]
-        [return: MarshalAs(UnmanagedType.BStr)]
-        public virtual extern string get_MenuString();
+        public virtual extern string MenuString { [MethodImpl(MethodImplOptions.InternalCall)] [return: MarshalAs(UnmanagedType.BStr)] get; }
 
         /// <summary>
         /// An extern property with no body is allowed only because the accessor carries
@@ -128,8 +126,7 @@ namespace ESRI.ArcGIS.EditorExt
             get;
         }
 
-        [MethodImpl(MethodImplOptions.InternalCall)]
-        public virtual extern bool get_CanUndo();
+        public virtual extern bool CanUndo { [MethodImpl(MethodImplOptions.InternalCall)] get; }
 
         extern bool IEditOperation.CanUndo
         {
@@ -137,8 +134,7 @@ namespace ESRI.ArcGIS.EditorExt
             get;
         }
 
-        [MethodImpl(MethodImplOptions.InternalCall)]
-        public virtual extern bool get_CanRedo();
+        public virtual extern bool CanRedo { [MethodImpl(MethodImplOptions.InternalCall)] get; }
 
         extern bool IEditOperation.CanRedo
         {
@@ -309,6 +305,39 @@ namespace ESRI.ArcGIS.EditorExt
         [MethodImpl(MethodImplOptions.InternalCall)]
         [return: MarshalAs(UnmanagedType.Struct)]
         public virtual extern object ConvertToSupportedObject([In] esriArcGISVersion docVersion);
+
+        public virtual extern IGeometricNetwork CurrentNetwork { [MethodImpl(MethodImplOptions.InternalCall)] [return: MarshalAs(UnmanagedType.Interface)] get; }
+
+        public virtual extern int NetworkCount { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        public virtual extern int FeatureLayerCount { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        public virtual extern int SnapTolerance { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        [MethodImpl(MethodImplOptions.InternalCall)]
+        [return: MarshalAs(UnmanagedType.Interface)]
+        public virtual extern IEdgeFlagDisplay get_EdgeFlag([In] int index);
+
+        public virtual extern int EdgeFlagCount { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        public virtual extern int JunctionFlagCount { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        public virtual extern bool ResultsAsSelection { [MethodImpl(MethodImplOptions.InternalCall)] get; [MethodImpl(MethodImplOptions.InternalCall)] set; }
+
+        [MethodImpl(MethodImplOptions.InternalCall)]
+        public virtual extern int get_FilterRangeCount([In] esriElementType elementType);
+
+        public virtual extern string JunctionWeightFilterName { [MethodImpl(MethodImplOptions.InternalCall)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+
+        public virtual extern string FromToEdgeWeightFilterName { [MethodImpl(MethodImplOptions.InternalCall)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+
+        public virtual extern string ToFromEdgeWeightFilterName { [MethodImpl(MethodImplOptions.InternalCall)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+
+        public virtual extern bool TraceEnds { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        public virtual extern esriFlowElements TraceFlowElements { [MethodImpl(MethodImplOptions.InternalCall)] get; }
+
+        public virtual extern bool TraceIndeterminateFlow { [MethodImpl(MethodImplOptions.InternalCall)] get; }
     }
 
     /// <summary>

@@ -150,7 +150,7 @@ namespace ESRI.ArcGIS.EditorExt {
 		/// does not run it a second time.
 		/// </summary>
 		public void Dispose () {
-			Finalize();
+			Cleanup();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -414,7 +414,7 @@ namespace ESRI.ArcGIS.EditorExt {
 		}
 		
 		public void Dispose () {
-			Finalize();
+			Cleanup();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -495,7 +495,7 @@ namespace ESRI.ArcGIS.EditorExt {
 		}
 		
 		public void Dispose () {
-			Finalize();
+			Cleanup();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -578,7 +578,7 @@ namespace ESRI.ArcGIS.EditorExt {
 		/// Runs the finalizer logic now and suppresses finalization so it does not run again.
 		/// </summary>
 		public void Dispose () {
-			Finalize();
+			Cleanup();
 			GC.SuppressFinalize(this);
 		}
 	}

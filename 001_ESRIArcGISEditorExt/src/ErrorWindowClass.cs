@@ -19,39 +19,33 @@ namespace ESRI.ArcGIS.EditorExt
 		/// The returned int is a native window handle. It stays valid only while the native window
 		/// exists, which ends at OnDestroy.
 		/// </summary>
-		[DispId(1610612741), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		[return: ComAliasName("esriSystem.OLE_HANDLE")]
-		public virtual extern int get_ChildHWND();
+		[DispId(1610612741)]
+		public virtual extern int ChildHWND { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: ComAliasName("esriSystem.OLE_HANDLE")] get; }
 		/// <summary>
 		/// This DispId differs in range from its neighbours. The value must match the type library
 		/// entry, so keep it as it is.
 		/// </summary>
-		[DispId(1456), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		[return: MarshalAs(UnmanagedType.BStr)]
-		public virtual extern string get_Name();
-		[DispId(1610612738), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		[return: MarshalAs(UnmanagedType.BStr)]
-		public virtual extern string get_Caption();
+		[DispId(1456)]
+		public virtual extern string Name { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+		[DispId(1610612738)]
+		public virtual extern string Caption { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
 		[DispId(1610612739), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		public virtual extern void OnDestroy();
-		[DispId(1610612740), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		[return: MarshalAs(UnmanagedType.Struct)]
-		public virtual extern object get_UserData();
+		[DispId(1610612740)]
+		public virtual extern object UserData { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.Struct)] get; }
 		/// <summary>
 		/// The bitmap is returned as a native handle, not as a managed image.
 		/// </summary>
-		[DispId(1610612742), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		[return: ComAliasName("esriSystem.OLE_HANDLE")]
-		public virtual extern int get_Bitmap();
-		[DispId(1610612743), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		public virtual extern int get_Height();
-		[DispId(1610612744), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		public virtual extern int get_Width();
-		[DispId(1610612745), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		public virtual extern esriDockFlags get_DockPosition();
-		[DispId(1610612746), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
-		[return: MarshalAs(UnmanagedType.Interface)]
-		public virtual extern UID get_Neighbor();
+		[DispId(1610612742)]
+		public virtual extern int Bitmap { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: ComAliasName("esriSystem.OLE_HANDLE")] get; }
+		[DispId(1610612743)]
+		public virtual extern int Height { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
+		[DispId(1610612744)]
+		public virtual extern int Width { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
+		[DispId(1610612745)]
+		public virtual extern esriDockFlags DockPosition { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] get; }
+		[DispId(1610612746)]
+		public virtual extern UID Neighbor { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.Interface)] get; }
 		[DispId(1610612748), MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		public virtual extern void OnValidate();
 		/// <summary>

@@ -55,5 +55,7 @@ namespace ESRI.ArcGIS.EditorExt
 
         [MethodImpl(MethodImplOptions.InternalCall)]
         public virtual extern void InterfaceSupportsErrorInfo([In] ref Guid riid);
+
+        public virtual extern event IFeatureProgress_StepEventHandler Step;
     }
 }

@@ -12,12 +12,9 @@ namespace ESRI.ArcGIS.EditorExt
 	[ClassInterface(ClassInterfaceType.None)]
 	public class SharedFeaturesWindowClass : SharedFeaturesWindow, ISharedFeaturesWindow, ESRI.ArcGIS.esriSystem.IExtension
 	{
-		public virtual extern string Name
-		{
-			[MethodImpl(MethodImplOptions.InternalCall)]
-			[return: MarshalAs(UnmanagedType.BStr)]
-			get;
-		}
+		[MethodImpl(MethodImplOptions.InternalCall)]
+		[return: MarshalAs(UnmanagedType.BStr)]
+		public virtual extern string get_Name();
 
 		/// <summary>
 		/// The initialization data arrives as a VARIANT passed by reference.

@@ -200,6 +200,14 @@ namespace ESRI.ArcGIS.EditorExt
 		[return: MarshalAs(UnmanagedType.Interface)]
 		[SpecialName]
 		ESRI.ArcGIS.Carto.IFeatureLayer get_FeatureLayer([In] int index);
+
+		ESRI.ArcGIS.Geodatabase.IGeometricNetwork CurrentNetwork { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.Interface)] get; }
+
+		int NetworkCount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] get; }
+
+		int FeatureLayerCount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] get; }
+
+		int SnapTolerance { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] get; }
 	}
 
 	/// <summary>
@@ -266,6 +274,15 @@ namespace ESRI.ArcGIS.EditorExt
 
 		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)]
 		void ClearFlags();
+
+		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)]
+		[SpecialName]
+		[return: MarshalAs(UnmanagedType.Interface)]
+		ESRI.ArcGIS.NetworkAnalysis.IEdgeFlagDisplay get_EdgeFlag([In] int index);
+
+		int EdgeFlagCount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] get; }
+
+		int JunctionFlagCount { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] get; }
 	}
 
 	[ComImport]
@@ -286,6 +303,8 @@ namespace ESRI.ArcGIS.EditorExt
 
 		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)]
 		void CreateSelection([In][MarshalAs(UnmanagedType.Interface)] ESRI.ArcGIS.Geodatabase.IEnumNetEID junctionEIDs, [In][MarshalAs(UnmanagedType.Interface)] ESRI.ArcGIS.Geodatabase.IEnumNetEID edgeEIDs);
+
+		bool ResultsAsSelection { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] get; [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] set; }
 	}
 
 	[ComImport]
@@ -320,6 +339,16 @@ namespace ESRI.ArcGIS.EditorExt
 
 		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)]
 		void ClearRanges([In] ESRI.ArcGIS.Geodatabase.esriElementType elementType);
+
+		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)]
+		[SpecialName]
+		int get_FilterRangeCount([In] ESRI.ArcGIS.Geodatabase.esriElementType elementType);
+
+		string JunctionWeightFilterName { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+
+		string FromToEdgeWeightFilterName { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
+
+		string ToFromEdgeWeightFilterName { [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)] [return: MarshalAs(UnmanagedType.BStr)] get; }
 	}
 
 	[ComImport]

@@ -99,9 +99,6 @@ Public Class Addin_polySelect
         pMap = pMxDocument.FocusMap
         pActiveView = pMxDocument.ActiveView
 
-        ' From here on any error jumps to ErrorHandler, which clears the map selection, hides the
-        ' layer last held in pFeatureLayer2 and reports the error.
-        On Error GoTo ErrorHandler
         System.Windows.Forms.Application.DoEvents()
         Dim pPointToEID As IPointToEID
         Dim pNetElements As INetElements
@@ -126,6 +123,9 @@ Public Class Addin_polySelect
         pPointToEID.SourceMap = pMap
 
         With pPointToEID
+            ' From here on any error jumps to ErrorHandler, which clears the map selection, hides the
+            ' layer last held in pFeatureLayer2 and reports the error.
+            On Error GoTo ErrorHandler
             ' The extension's snap tolerance is passed through Pixels2MapUnits with the active
             ' view before it is used as the junction search distance.
             .SnapTolerance = Pixels2MapUnits(pNetAnalysisExt.SnapTolerance, pActiveView)

@@ -249,7 +249,7 @@ Public Class clsEstuary
         Dim lngFID As Long
 
         While Not pFeature Is Nothing
-            FCID = pFeature.Class.FeatureClassID
+            FCID = CType(pFeature.Class, IFeatureClass).FeatureClassID
             lngFID = pFeature.OID
 
             pNetElements.GetEIDs(FCID, lngFID, esriElementType.esriETEdge)

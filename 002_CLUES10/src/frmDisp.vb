@@ -425,7 +425,7 @@ ErrorHandler:
         Dim pStandaloneTable As IStandaloneTable
         Dim pTableWindow As ITableWindow2
 
-        pWorkspaceFact = CType(Activator.CreateInstance(Type.GetTypeFromProgID("esriDataSourcesFile.TextFileWorkspaceFactory")), IWorkspaceFactory)
+        pWorkspaceFact = CType(CreateObject("esriDataSourcesFile.TextFileWorkspaceFactory"), IWorkspaceFactory)
 
         ' This must be the same directory that FileOpen wrote to, or OpenTable fails.
         pFeatworkSp = pWorkspaceFact.OpenFromFile(CurDir(), 0)

@@ -5,7 +5,7 @@
 ''' </summary>
 Public Class clsStockR
     Private m_application As ESRI.ArcGIS.Framework.IApplication
-    Private m_frm As CLUES10.CluesMenu
+    Private m_frm As CluesMenu
 
     ''' <summary>
     ''' p_form is stored as a CluesMenu, so it must be a CluesMenu instance or this assignment

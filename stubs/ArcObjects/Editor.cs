@@ -4,7 +4,11 @@ using ESRI.ArcGIS.Geodatabase;
 
 namespace ESRI.ArcGIS.Editor
 {
-    [ComImport, Guid("7BD25013-E6FF-4350-BAAD-914621A92A6E")] public interface IEditor { }
+    [ComImport, Guid("7BD25013-E6FF-4350-BAAD-914621A92A6E")]
+    public interface IEditor
+    {
+        ESRI.ArcGIS.Framework.IApplication Parent { get; }
+    }
     [ComImport, Guid("0F6B21DC-CD6A-4B57-ACDF-101A2B6D7726")] public interface IEditTemplate { }
     [ComImport, Guid("133A0A25-5B2D-49F8-BF5A-B6D31D2D7BF0")] public interface IEnumFieldMap { }
 

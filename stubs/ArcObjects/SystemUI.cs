@@ -13,4 +13,19 @@ namespace ESRI.ArcGIS.SystemUI
         void Undo();
         void Redo();
     }
+
+    [ComImport, Guid("B099478C-669E-441F-A9C8-6563F40889E3")] public interface ICompletionNotify { }
+
+    [ComImport, Guid("69FCA1C4-DAC0-47E9-8C7D-1D9979F2F979")]
+    public interface ICommand
+    {
+        bool Enabled { get; }
+        void OnClick();
+    }
+
+    [ComImport, Guid("CC50243C-8390-458C-9C7A-F537C97DEB8A")]
+    public interface ITool
+    {
+        void OnMouseDown(int button, int shift, int x, int y);
+    }
 }

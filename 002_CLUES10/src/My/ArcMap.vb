@@ -1,6 +1,5 @@
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.ArcMapUI
-Imports ESRI.ArcGIS.ArcMapUI.IDocumentEvents_Event
 Imports ESRI.ArcGIS.Editor
 
 Namespace My

@@ -56,11 +56,11 @@ Module ModUtils
     Public m_pResultJunctions As IEnumNetEID
     Public m_pResultEdges As IEnumNetEID
     ''' <summary>
-    ''' This is assigned only in LoopTables, Get_Estuary, GetFeatureLayer, AddShapeFile and the
-    ''' Create_sourcetable methods. The other members here read it without assigning it, so one of
-    ''' those must have run first.
+    ''' Set when the module is first used, so the members that read it without assigning it work
+    ''' before LoopTables, Get_Estuary, GetFeatureLayer, AddShapeFile or a Create_sourcetable method
+    ''' has run; those assign it again.
     ''' </summary>
-    Private m_application As IApplication
+    Private m_application As IApplication = My.ArcMap.Application
 
     Public Sub SaveImage(ByVal fname As String)
         'called from MAIN_ in mod_Master
@@ -1483,7 +1483,7 @@ L0:
 
         Dim pNetElements As INetElements
         pNetElements = m_pGeometricNetwork.Network
-        If pNetElements.IsValidElement(m_lEID, esriElementType.esriETJunction) = False Then
+        If pNetElements.IsValidElement(m_lEID, esriElementType.esriETEdge) = False Then
 
             Beep()
             m_application.StatusBar.Message(0) = "No edge feature found at this location"

@@ -1,10 +1,14 @@
+Imports System.Reflection
+
 ''' <summary>
 ''' Answers what the code shows modally while a test runs: a dialog of an expected type gets the
-''' answer the test gave; every message box is closed and its text kept in Messages.
+''' answer the test gave; a message box is closed with the reply queued for it (else its first
+''' button) and its text kept in Messages.
 ''' </summary>
 Public Module Dialogs
     Public ReadOnly Messages As New List(Of String)
     Private ReadOnly answers As New List(Of KeyValuePair(Of Type, Action(Of Form)))
+    Private ReadOnly replies As New Queue(Of DialogResult)
     Private WithEvents poll As Timer
 
     Public Sub Start()
@@ -17,6 +21,11 @@ Public Module Dialogs
         answers.Add(New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(f) handle(DirectCast(f, T))))
     End Sub
 
+    ''' <summary>The next message box is closed with this result.</summary>
+    Public Sub Reply(result As DialogResult)
+        replies.Enqueue(result)
+    End Sub
+
     Private Sub Tick(sender As Object, e As EventArgs) Handles poll.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If Not f.Visible OrElse Not f.Modal Then Continue For
@@ -26,9 +35,11 @@ Public Module Dialogs
                 answers.RemoveAt(i)
                 handle(f)
             ElseIf f.GetType().Name.Contains("MessageBox") Then
-                Messages.Add(f.Controls.Cast(Of Control)().Select(Function(c) c.Text).Aggregate("", Function(a, b) a & b & " ") & f.Text)
-                f.DialogResult = DialogResult.OK
-                f.Close()
+                Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+                Messages.Add(CStr(f.GetType().GetField("msgbox_text", flags).GetValue(f)))
+                Dim buttons = DirectCast(f.GetType().GetField("buttons", flags).GetValue(f), Button())
+                Dim reply = If(replies.Count > 0, replies.Dequeue().ToString(), buttons(0).Text.Replace("&", ""))
+                buttons.First(Function(b) b IsNot Nothing AndAlso b.Text.Replace("&", "") = reply).PerformClick()
             End If
         Next
     End Sub

@@ -53,12 +53,17 @@ Public Class HostFixture
         Next
     End Sub
 
-    ''' <summary>Runs a test body on the window's thread and passes on what it throws.</summary>
-    Public Sub Run(body As Action)
+    ''' <summary>
+    ''' Runs a test body on the window's thread and passes on what it throws; a message box the body
+    ''' did not expect (one that reports an error) fails it.
+    ''' </summary>
+    Public Sub Run(body As Action, Optional expectMessages As Boolean = False)
         Dim failure As Exception = Nothing
         Form.Invoke(Sub()
                         Try
+                            Dialogs.Messages.Clear()
                             body()
+                            If Not expectMessages AndAlso Dialogs.Messages.Any() Then Throw New Exception("Message shown: " & String.Join(" | ", Dialogs.Messages))
                         Catch ex As Exception
                             failure = ex
                         End Try

@@ -1,0 +1,88 @@
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+
+''' <summary>The network tools, used on the map as a user would: press the tool, click a reach.</summary>
+<Collection("program")>
+Public Class TraceTests
+    Private ReadOnly program As HostFixture
+    Private ReadOnly Ids As New CLUES10.My.ThisAddIn.IDs
+
+    Public Sub New(program As HostFixture)
+        Me.program = program
+    End Sub
+
+    ''' <summary>Presses a tool and clicks the map at a map coordinate.</summary>
+    Private Sub ClickWith(tool As String, x As Double, y As Double)
+        program.Host.Press(tool)
+        Dim p = program.Host.Map.Display.Transformation.ToPixel(x, y)
+        program.Host.MapClick(CInt(p.X), CInt(p.Y))
+    End Sub
+
+    ''' <summary>NZREACH of the selected reaches, in order.</summary>
+    Private Function Selected() As Integer()
+        Dim found As New List(Of Integer)
+        Dim features = DirectCast(program.Host.Map.FeatureSelection, IEnumFeature)
+        Dim f = features.Next()
+        Do Until f Is Nothing
+            If f.FeatureType = esriFeatureType.esriFTComplexEdge Then found.Add(CInt(f.Value(f.Fields.FindField("NZREACH"))))
+            f = features.Next()
+        Loop
+        found.Sort()
+        Return found.ToArray()
+    End Function
+
+    Private Shared ReadOnly All As Integer() = {1001, 1002, 1003, 1004, 1005, 1006, 1007, 1008}
+
+    <Fact>
+    Public Sub J2_AFlagOnAReachSelectsTheConnectedNetwork()
+        program.Run(Sub()
+                        program.Host.Press(Ids.Addin_clrSelect)
+                        ClickWith(Ids.Addin_Select, 1200, 7500)
+                        Assert.Equal(1, program.Host.NetworkAnalysis.EdgeFlagCount)
+                        Assert.Equal(All, Selected())
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J3_ClearingRemovesFlagsBarriersAndTheSelection()
+        program.Run(Sub()
+                        ClickWith(Ids.Addin_Select, 1200, 7500)
+                        ClickWith(Ids.Addin_setBar2, 2800, 5500)
+                        program.Host.Press(Ids.Addin_clrSelect)
+                        Assert.Equal(0, program.Host.NetworkAnalysis.EdgeFlagCount)
+                        Assert.Empty(program.Host.NetworkAnalysis.EdgeBarriers)
+                        Assert.Equal(0, program.Host.Map.SelectionCount)
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J4_J5_ABarrierStopsTheTraceUntilBarriersAreCleared()
+        program.Run(Sub()
+                        program.Host.Press(Ids.Addin_clrSelect)
+                        ClickWith(Ids.Addin_Select, 1200, 7500)
+                        ClickWith(Ids.Addin_setBar2, 2800, 5500)
+                        Assert.Equal({1001, 1002}, Selected())
+                        program.Host.Press(Ids.Addin_clrBar)
+                        Assert.Empty(program.Host.NetworkAnalysis.EdgeBarriers)
+                        Assert.Equal(All, Selected())
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J6_APolygonFlagsTheTerminalPointsInsideIt()
+        program.Run(Sub()
+                        program.Host.Press(Ids.Addin_clrSelect)
+                        ClickWith(Ids.Addin_setBar2, 2800, 5500)
+                        Dim ring = New NetTopologySuite.Geometries.Polygon(New NetTopologySuite.Geometries.LinearRing(
+                            {New NetTopologySuite.Geometries.Coordinate(4500, 8000), New NetTopologySuite.Geometries.Coordinate(7500, 8000),
+                             New NetTopologySuite.Geometries.Coordinate(7500, 9000), New NetTopologySuite.Geometries.Coordinate(4500, 9000),
+                             New NetTopologySuite.Geometries.Coordinate(4500, 8000)}))
+                        RubberPolygonClass.Next = New PolygonClass With {.Shape = ring}
+                        ClickWith(Ids.Addin_polySelect, 6000, 8500)
+                        Assert.Equal(2, program.Host.NetworkAnalysis.JunctionFlagCount)
+                        Assert.Equal({1003, 1004, 1006, 1007, 1008}, Selected())
+                    End Sub)
+    End Sub
+End Class

@@ -268,7 +268,7 @@ namespace ESRI.ArcGIS.Carto
     /// A layer over a feature class. Joins displayed through a relationship class make its
     /// DisplayFeatureClass a join, whose fields are named table.FIELD.
     /// </summary>
-    public class FeatureLayerClass : FeatureLayer, IFeatureSelection, IDataset, IDisplayRelationshipClass, ILegendInfo, IIdentify2, IGeoDataset
+    public class FeatureLayerClass : FeatureLayer, IFeatureSelection, IDataset, IDisplayRelationshipClass, ILegendInfo, IIdentify2, IGeoDataset, ITable
     {
         IFeatureClass featureClass;
         RowSource display;
@@ -315,6 +315,21 @@ namespace ESRI.ArcGIS.Carto
                 default: selection.OIDs.RemoveAll(oid => !found.Contains(oid)); break;
             }
         }
+
+        /// <summary>The layer as a table is the table it displays, joins included.</summary>
+        ITable Table { get { return (ITable)display; } }
+        IFields IClass.Fields { get { return Table.Fields; } }
+        int IClass.FindField(string Name) { return Table.FindField(Name); }
+        IIndexes IClass.Indexes { get { return Table.Indexes; } }
+        void IClass.AddIndex(IIndex Index) { Table.AddIndex(Index); }
+        ICursor ITable.Search(IQueryFilter QueryFilter, bool Recycling) { return Table.Search(QueryFilter, Recycling); }
+        ICursor ITable.Update(IQueryFilter QueryFilter, bool Recycling) { return Table.Update(QueryFilter, Recycling); }
+        ICursor ITable.Insert(bool useBuffering) { return Table.Insert(useBuffering); }
+        int ITable.RowCount(IQueryFilter QueryFilter) { return Table.RowCount(QueryFilter); }
+        IRowBuffer ITable.CreateRowBuffer() { return Table.CreateRowBuffer(); }
+        IRow ITable.CreateRow() { return Table.CreateRow(); }
+        void ITable.DeleteSearchedRows(IQueryFilter QueryFilter) { Table.DeleteSearchedRows(QueryFilter); }
+        ISelectionSet ITable.Select(IQueryFilter QueryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer) { return Table.Select(QueryFilter, selType, selOption, selectionContainer); }
 
         public IWorkspace Workspace { get { return ((IDataset)featureClass).Workspace; } }
         public void Delete() { throw new COMException("A layer can't be deleted as a dataset"); }

@@ -4,34 +4,12 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
 ''' <summary>The network tools, used on the map as a user would: press the tool, click a reach.</summary>
-<Collection("program")>
 Public Class TraceTests
-    Private ReadOnly program As HostFixture
-    Private ReadOnly Ids As New CLUES10.My.ThisAddIn.IDs
+    Inherits ProgramTest
 
     Public Sub New(program As HostFixture)
-        Me.program = program
+        MyBase.New(program)
     End Sub
-
-    ''' <summary>Presses a tool and clicks the map at a map coordinate.</summary>
-    Private Sub ClickWith(tool As String, x As Double, y As Double)
-        program.Host.Press(tool)
-        Dim p = program.Host.Map.Display.Transformation.ToPixel(x, y)
-        program.Host.MapClick(CInt(p.X), CInt(p.Y))
-    End Sub
-
-    ''' <summary>NZREACH of the selected reaches, in order.</summary>
-    Private Function Selected() As Integer()
-        Dim found As New List(Of Integer)
-        Dim features = DirectCast(program.Host.Map.FeatureSelection, IEnumFeature)
-        Dim f = features.Next()
-        Do Until f Is Nothing
-            If f.FeatureType = esriFeatureType.esriFTComplexEdge Then found.Add(CInt(f.Value(f.Fields.FindField("NZREACH"))))
-            f = features.Next()
-        Loop
-        found.Sort()
-        Return found.ToArray()
-    End Function
 
     Private Shared ReadOnly All As Integer() = {1001, 1002, 1003, 1004, 1005, 1006, 1007, 1008}
 

@@ -18,7 +18,9 @@ namespace ESRI.ArcGIS.Geodatabase
     public class FieldClass : Field, IFieldEdit
     {
         public string Name { get; set; }
-        public string AliasName { get; set; }
+        string alias;
+        /// <summary>The field's name unless an alias is given (kept in the header as NAME:Type=Alias).</summary>
+        public string AliasName { get { return alias ?? Name; } set { alias = value; } }
         public esriFieldType Type { get; set; }
         public esriGeometryType GeometryType { get; set; }
         public bool Editable { get { return Type != esriFieldType.esriFieldTypeOID && !Derived; } }
@@ -27,7 +29,7 @@ namespace ESRI.ArcGIS.Geodatabase
 
         public FieldClass() { }
         public FieldClass(string name, esriFieldType type) { Name = name; Type = type; }
-        public FieldClass Copy(string name) { return new FieldClass(name, Type) { AliasName = AliasName, GeometryType = GeometryType }; }
+        public FieldClass Copy(string name) { return new FieldClass(name, Type) { alias = alias, GeometryType = GeometryType }; }
     }
 
     public class FieldsClass : Fields, IFieldsEdit, IClone
@@ -232,11 +234,13 @@ namespace ESRI.ArcGIS.Geodatabase
             var lines = File.ReadAllLines(FilePath);
             foreach (string column in lines[0].Split('\t'))
             {
-                int colon = column.LastIndexOf(':');
-                string fname = column.Substring(0, colon), type = column.Substring(colon + 1);
+                var parts = column.Split(new[] { '=' }, 2);
+                int colon = parts[0].IndexOf(':');
+                string fname = parts[0].Substring(0, colon), type = parts[0].Substring(colon + 1);
                 int t = Array.IndexOf(typeNames, type);
                 var field = t >= 0 ? new FieldClass(fname, (esriFieldType)t)
                     : new FieldClass(fname, esriFieldType.esriFieldTypeGeometry) { GeometryType = (esriGeometryType)Enum.Parse(typeof(esriGeometryType), "esriGeometry" + type) };
+                if (parts.Length > 1) field.AliasName = parts[1];
                 fields.List.Add(field);
             }
             var reader = new WKTReader();
@@ -262,7 +266,7 @@ namespace ESRI.ArcGIS.Geodatabase
         void Save()
         {
             var text = new StringBuilder();
-            text.Append(string.Join("\t", fields.List.Select(f => f.Name + ":" + (f.Type == esriFieldType.esriFieldTypeGeometry ? f.GeometryType.ToString().Substring(12) : typeNames[(int)f.Type])))).Append('\n');
+            text.Append(string.Join("\t", fields.List.Select(f => f.Name + ":" + (f.Type == esriFieldType.esriFieldTypeGeometry ? f.GeometryType.ToString().Substring(12) : typeNames[(int)f.Type]) + (f.AliasName != f.Name ? "=" + f.AliasName : "")))).Append('\n');
             var writer = new WKTWriter();
             foreach (var values in rows.Values)
             {

@@ -23,7 +23,7 @@ Public Module webreadPrivate
         ' any earlier WEBURL.csv.
         filename = Environment.CurrentDirectory + "\" + "WEBURL.csv"
         sw = New IO.StreamWriter(filename)
-        myWebRequest = WebRequest.Create("https://wiki.example/display/HYPRO/Calibration+records")
+        myWebRequest = WebRequest.Create(My.Settings.CalibrationUrl)
         myWebResponse = myWebRequest.GetResponse
         sr = New IO.StreamReader(myWebResponse.GetResponseStream)
         ' The whole page is written as one unparsed string, with a trailing line break.

@@ -55,7 +55,7 @@ namespace ESRI.ArcGIS.DataSourcesRaster
         public RasterWorkspaceClass(string path) : base(path, WorkspaceKind.Raster) { }
         public IRasterDataset OpenRasterDataset(string Name)
         {
-            string file = Path.Combine(PathName, Name);
+            string file = LocalPath.Of(Path.Combine(PathName, Name));
             if (!File.Exists(file)) throw new COMException("No raster " + file);
             return new RasterDatasetClass { FilePath = file };
         }

@@ -78,12 +78,13 @@ namespace ESRI.ArcGIS.Output
         {
             devices[device].Dispose();
             devices.Remove(device);
-            Write(picture, ExportFileName);
+            Write(picture, LocalPath.Of(ExportFileName));
             if (MapExtent != null)
             {
                 double sx = MapExtent.Width / picture.Width, sy = MapExtent.Height / picture.Height;
                 var lines = new[] { sx, 0, 0, -sy, MapExtent.XMin + sx / 2, MapExtent.YMax - sy / 2 };
-                File.WriteAllLines(Path.ChangeExtension(ExportFileName, Path.GetExtension(ExportFileName).Substring(0, 2) + Path.GetExtension(ExportFileName).Substring(Path.GetExtension(ExportFileName).Length - 1) + "w"),
+                string ext = Path.GetExtension(ExportFileName);
+                File.WriteAllLines(LocalPath.Of(Path.ChangeExtension(ExportFileName, ext.Substring(0, 2) + ext[ext.Length - 1] + "w")),
                     Array.ConvertAll(lines, v => v.ToString("R", CultureInfo.InvariantCulture)));
             }
         }
@@ -228,21 +229,36 @@ namespace ESRI.ArcGIS.Output
     }
 
     [ComImport, Guid("E7E99D13-8787-455F-86DA-A7A4B92D1163"), CoClass(typeof(ExportEMFClass)), TypeLibType(TypeLibTypeFlags.FCanCreate)] public interface ExportEMF : IExport { }
-    /// <summary>A metafile recording the picture, through System.Drawing.</summary>
+    /// <summary>An enhanced metafile holding the picture as one device-independent bitmap record.</summary>
     public class ExportEMFClass : ExportBase, ExportEMF
     {
         public override string Filter { get { return "EMF (*.emf)|*.emf"; } }
         protected override void Write(Bitmap picture, string file)
         {
-            using (var reference = Graphics.FromImage(picture))
-            using (var stream = File.Create(file))
-            {
-                var hdc = reference.GetHdc();
-                using (var meta = new Metafile(stream, hdc, new Rectangle(0, 0, picture.Width, picture.Height), MetafileFrameUnit.Pixel, EmfType.EmfOnly))
+            int w = picture.Width, h = picture.Height, stride = (w * 3 + 3) & ~3;
+            var bits = new byte[stride * h];
+            for (int y = 0; y < h; y++)
+                for (int x = 0; x < w; x++)
                 {
-                    reference.ReleaseHdc(hdc);
-                    using (var g = Graphics.FromImage(meta)) g.DrawImage(picture, 0, 0);
+                    var c = picture.GetPixel(x, h - 1 - y);
+                    int i = y * stride + x * 3;
+                    bits[i] = c.B; bits[i + 1] = c.G; bits[i + 2] = c.R;
                 }
+            int mmW = (int)(w * 25.4 / Resolution), mmH = (int)(h * 25.4 / Resolution);
+            int stretchSize = 80 + 40 + bits.Length, total = 108 + stretchSize + 20;
+            using (var output = new BinaryWriter(File.Create(file)))
+            {
+                Action<int[]> ints = values => { foreach (int v in values) output.Write(v); };
+                // EMR_HEADER: bounds, frame (0.01 mm), signature " EMF", version, size, record count, handles, device and its size in mm and micrometres.
+                ints(new[] { 1, 108, 0, 0, w - 1, h - 1, 0, 0, mmW * 100, mmH * 100, 0x464D4520, 0x10000, total, 3 });
+                output.Write((short)1); output.Write((short)0);
+                ints(new[] { 0, 0, 0, w, h, mmW, mmH, 0, 0, 0, mmW * 1000, mmH * 1000 });
+                // EMR_STRETCHDIBITS: the whole picture copied to the whole frame, then its BITMAPINFOHEADER and bottom-up 24-bit rows.
+                ints(new[] { 81, stretchSize, 0, 0, w - 1, h - 1, 0, 0, 0, 0, w, h, 80, 40, 120, bits.Length, 0, 0x00CC0020, w, h });
+                ints(new[] { 40, w, h }); output.Write((short)1); output.Write((short)24); ints(new[] { 0, bits.Length, 0, 0, 0, 0 });
+                output.Write(bits);
+                // EMR_EOF
+                ints(new[] { 14, 20, 0, 16, 20 });
             }
         }
     }

@@ -175,3 +175,15 @@ namespace ESRI.ArcGIS.esriSystem
         object ConvertToSupportedObject(esriArcGISVersion docVersion);
     }
 }
+
+namespace ESRI.ArcGIS
+{
+    /// <summary>
+    /// The code joins paths with a backslash. Mono maps them for its own file calls (MONO_IOMAP), but
+    /// System.Drawing opens and saves pictures natively, so their paths are turned here.
+    /// </summary>
+    internal static class LocalPath
+    {
+        public static string Of(string path) { return System.IO.Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path; }
+    }
+}

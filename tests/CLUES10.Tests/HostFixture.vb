@@ -10,6 +10,7 @@ Public Class HostFixture
     Implements IDisposable
 
     Public ReadOnly DataFolder As String
+    Public ReadOnly Stubs As String
     Public Host As Host
     Public Form As HostForm
     Private ReadOnly ui As Thread
@@ -19,6 +20,7 @@ Public Class HostFixture
         Do Until Directory.Exists(Path.Combine(source, "stubs", "data"))
             source = Path.GetDirectoryName(source.TrimEnd(Path.DirectorySeparatorChar))
         Loop
+        Stubs = Path.Combine(source, "stubs")
         DataFolder = Path.Combine(Path.GetTempPath(), "clues-tests-" & Guid.NewGuid().ToString("N"))
         CopyFolder(Path.Combine(source, "stubs", "data"), DataFolder)
 

@@ -69,6 +69,15 @@ Namespace My
                 Me("IdentifyDlg") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://wiki.example/display/HYPRO/Calibration+records")>  _
+        Public ReadOnly Property CalibrationUrl() As String
+            Get
+                Return CType(Me("CalibrationUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -149,6 +149,24 @@ namespace ESRI.ArcGIS.Geodatabase
         }
 
         public CursorClass Search(IQueryFilter filter) { return new CursorClass(this, Matching(filter)); }
+
+        public ICursor Search(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
+        public ICursor Update(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
+        public int RowCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
+        public int FeatureCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
+
+        public ISelectionSet Select(IQueryFilter QueryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer)
+        {
+            var set = new SelectionSetClass(this);
+            if (selOption != esriSelectionOption.esriSelectionOptionEmpty) foreach (int oid in Matching(QueryFilter)) set.Add(oid);
+            return set;
+        }
+
+        /// <summary>Only stored tables take new rows.</summary>
+        public virtual ICursor Insert(bool useBuffering) { throw new COMException("Rows can't be added to " + Name); }
+        public virtual IRowBuffer CreateRowBuffer() { throw new COMException("Rows can't be added to " + Name); }
+        public virtual IRow CreateRow() { throw new COMException("Rows can't be added to " + Name); }
+        public virtual void DeleteSearchedRows(IQueryFilter QueryFilter) { throw new COMException("Rows can't be deleted from " + Name); }
     }
 
     /// <summary>A table or feature class stored as one text file in its workspace folder.</summary>
@@ -350,26 +368,15 @@ namespace ESRI.ArcGIS.Geodatabase
             rows.Clear();
         }
 
-        public ICursor Search(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
         IFeatureCursor IFeatureClass.Search(IQueryFilter filter, bool Recycling) { return Search(filter); }
-        public ICursor Update(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
         IFeatureCursor IFeatureClass.Update(IQueryFilter filter, bool Recycling) { return Search(filter); }
-        public ICursor Insert(bool useBuffering) { return new CursorClass(this, new List<int>()); }
+        public override ICursor Insert(bool useBuffering) { return new CursorClass(this, new List<int>()); }
         IFeatureCursor IFeatureClass.Insert(bool useBuffering) { return new CursorClass(this, new List<int>()); }
-        public int RowCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
-        public int FeatureCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
-        public IRowBuffer CreateRowBuffer() { return new RowClass(this, -1, NewValues()); }
+        public override IRowBuffer CreateRowBuffer() { return new RowClass(this, -1, NewValues()); }
         public IFeatureBuffer CreateFeatureBuffer() { return new RowClass(this, -1, NewValues()); }
-        public IRow CreateRow() { return Row(Insert(null)); }
+        public override IRow CreateRow() { return Row(Insert(null)); }
         public IFeature CreateFeature() { return Row(Insert(null)); }
-        public void DeleteSearchedRows(IQueryFilter QueryFilter) { foreach (int oid in Matching(QueryFilter)) rows.Remove(oid); Save(); }
-
-        public ISelectionSet Select(IQueryFilter QueryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer)
-        {
-            var set = new SelectionSetClass(this);
-            if (selOption != esriSelectionOption.esriSelectionOptionEmpty) foreach (int oid in Matching(QueryFilter)) set.Add(oid);
-            return set;
-        }
+        public override void DeleteSearchedRows(IQueryFilter QueryFilter) { foreach (int oid in Matching(QueryFilter)) rows.Remove(oid); Save(); }
     }
 
     /// <summary>A row of a table, or a buffer for a row not yet inserted (OID -1).</summary>
@@ -567,19 +574,6 @@ namespace ESRI.ArcGIS.Geodatabase
         public override object[] Values(int oid) { return oid >= 1 && oid <= rows.Count ? rows[oid - 1] : null; }
         public IWorkspace Workspace { get { return owner; } }
         public void Delete() { throw new COMException("A text file table can't be deleted here"); }
-        public ICursor Search(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
-        public ICursor Update(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
-        public ICursor Insert(bool useBuffering) { return new CursorClass(this, new List<int>()); }
-        public int RowCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
-        public IRowBuffer CreateRowBuffer() { throw new COMException("A text file table is read-only"); }
-        public IRow CreateRow() { throw new COMException("A text file table is read-only"); }
-        public void DeleteSearchedRows(IQueryFilter QueryFilter) { throw new COMException("A text file table is read-only"); }
-        public ISelectionSet Select(IQueryFilter QueryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer)
-        {
-            var set = new SelectionSetClass(this);
-            foreach (int oid in Matching(QueryFilter)) set.Add(oid);
-            return set;
-        }
     }
 
     /// <summary>

@@ -113,24 +113,10 @@ namespace ESRI.ArcGIS.Geodatabase
         public IWorkspace Workspace { get { return ((IDataset)Base).Workspace; } }
         public void Delete() { throw new COMException("A join can't be deleted"); }
 
-        public ICursor Search(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
         IFeatureCursor IFeatureClass.Search(IQueryFilter filter, bool Recycling) { return Search(filter); }
-        public ICursor Update(IQueryFilter QueryFilter, bool Recycling) { return Search(QueryFilter); }
         IFeatureCursor IFeatureClass.Update(IQueryFilter filter, bool Recycling) { return Search(filter); }
-        public ICursor Insert(bool useBuffering) { throw new COMException("Rows can't be added to a join"); }
         IFeatureCursor IFeatureClass.Insert(bool useBuffering) { throw new COMException("Rows can't be added to a join"); }
-        public int RowCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
-        public int FeatureCount(IQueryFilter QueryFilter) { return Matching(QueryFilter).Count; }
-        public IRowBuffer CreateRowBuffer() { throw new COMException("Rows can't be added to a join"); }
         public IFeatureBuffer CreateFeatureBuffer() { throw new COMException("Rows can't be added to a join"); }
-        public IRow CreateRow() { throw new COMException("Rows can't be added to a join"); }
         public IFeature CreateFeature() { throw new COMException("Rows can't be added to a join"); }
-        public void DeleteSearchedRows(IQueryFilter QueryFilter) { throw new COMException("Rows can't be deleted from a join"); }
-        public ISelectionSet Select(IQueryFilter QueryFilter, esriSelectionType selType, esriSelectionOption selOption, IWorkspace selectionContainer)
-        {
-            var set = new SelectionSetClass(this);
-            foreach (int oid in Matching(QueryFilter)) set.Add(oid);
-            return set;
-        }
     }
 }

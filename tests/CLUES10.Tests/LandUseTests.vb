@@ -38,11 +38,8 @@ Public Class LandUseTests
     <Fact>
     Public Sub J12_TheOverlayChangesTheLandUseOfTheCoveredReachOnly()
         program.Run(Sub()
-                        Dim menu = OpenMenu()
+                        Dim menu = MenuOn("j12")
                         menu.btnErase.PerformClick()
-                        menu.TextBox2.Text = "j12"
-                        menu.btnCreate.PerformClick()
-                        menu.ComboBox1.SelectedItem = "j12"
                         Dim dairyBefore = Column("j12", "DAIRY"), hillBefore = Column("j12", "SBHILL")
                         Draw(menu, "DAIRY", 200, 7000, 1000, 8000)
                         Dialogs.Answer(Of frmOverlay)(Sub(f) f.btnOK.PerformClick())

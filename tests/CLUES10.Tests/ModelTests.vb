@@ -53,12 +53,9 @@ Public Class ModelTests
     <Fact>
     Public Sub J13_TheRunLoadsTheTracedReachesAndRoutesThemDownstream()
         program.Run(Sub()
-                        Dim menu = OpenMenu()
-                        CreateScenario(menu, "j13")
-                        program.Host.Press(Ids.Addin_clrSelect)
-                        ClickWith(Ids.Addin_Select, 4200, 1800)
+                        Dim menu = MenuOn("j13")
+                        FlagOutlet()
                         ClickWith(Ids.Addin_setBar2, 2800, 5500)
-                        menu.ComboBox1.SelectedItem = "j13"
                         menu.btnRun.PerformClick()
                         menu.Close()
                         Dim nload = Column("j13", "NLOAD")

@@ -8,22 +8,11 @@ Public Class MoreJobsTests
         MyBase.New(program)
     End Sub
 
-    Private Function MenuOn(scenario As String) As CluesMenu
-        Dim menu = OpenMenu()
-        If Not menu.ComboBox1.Items.Contains(scenario) Then
-            menu.TextBox2.Text = scenario
-            menu.btnCreate.PerformClick()
-        End If
-        menu.ComboBox1.SelectedItem = scenario
-        Return menu
-    End Function
-
     <Fact>
     Public Sub J14_ResetRestoresEveryReachAndACsvRowChangesItsReachOnly()
         program.Run(Sub()
                         Dim menu = MenuOn("j14")
-                        program.Host.Press(Ids.Addin_clrSelect)
-                        ClickWith(Ids.Addin_Select, 4200, 1800)
+                        FlagOutlet()
                         Dim csv = Path.Combine(program.DataFolder, "factors.csv")
                         File.WriteAllText(csv, "NZREACH,pcTND,pcTPD,pcECD,pcSdD,pcTNI,pcTPI,pcECI,pcSdI,pcTNH,pcTPH,pcECH,pcSdH,pcTNHi,pcTPHi,pcECHi,pcSdHi,pcTNDe,pcTPDe,pcECDe,pcSdDe" & vbLf &
                                           "1003,50,60,70,80,100,100,100,100,100,100,100,100,100,100,100,100,100,100,100,100" & vbLf)
@@ -49,8 +38,7 @@ Public Class MoreJobsTests
     Public Sub J17_TheEstuaryConcentrationsFollowTheTracedLoadsAndTheDilution()
         program.Run(Sub()
                         Dim menu = MenuOn("default")
-                        program.Host.Press(Ids.Addin_clrSelect)
-                        ClickWith(Ids.Addin_Select, 4200, 1800)
+                        FlagOutlet()
                         menu.btnRun.PerformClick()
                         menu.cboEstuary.SelectedItem = "Sample Estuary"
                         menu.txtQflw.Text = "10"

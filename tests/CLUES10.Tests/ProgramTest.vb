@@ -5,7 +5,6 @@ Imports ESRI.ArcGIS.Geodatabase
 <Collection("program")>
 Public MustInherit Class ProgramTest
     Protected ReadOnly program As HostFixture
-    Friend ReadOnly Ids As New CLUES10.My.ThisAddIn.IDs
 
     Protected Sub New(program As HostFixture)
         Me.program = program
@@ -26,6 +25,23 @@ Public MustInherit Class ProgramTest
         program.Host.Press(Ids.Clues10)
         Return OpenMenus().Single()
     End Function
+
+    ''' <summary>Opens the menu on a scenario, creating it first if it is new.</summary>
+    Protected Function MenuOn(scenario As String) As CluesMenu
+        Dim menu = OpenMenu()
+        If Not menu.ComboBox1.Items.Contains(scenario) Then
+            menu.TextBox2.Text = scenario
+            menu.btnCreate.PerformClick()
+        End If
+        menu.ComboBox1.SelectedItem = scenario
+        Return menu
+    End Function
+
+    ''' <summary>Clears the trace and flags the outlet reach, so the whole network is traced.</summary>
+    Protected Sub FlagOutlet()
+        program.Host.Press(Ids.Addin_clrSelect)
+        ClickWith(Ids.Addin_Select, 4200, 1800)
+    End Sub
 
     Protected Function Layer(name As String) As IFeatureLayer
         Return program.Host.Map.LayerList.OfType(Of IFeatureLayer)().Single(Function(l) l.Name = name)

@@ -11,11 +11,8 @@ Public Class ResultsTests
 
     ''' <summary>Runs the model on default and on a new scenario over the whole network; leaves the menu open on the scenario.</summary>
     Private Function RunBoth(scenario As String) As CluesMenu
-        Dim menu = OpenMenu()
-        menu.TextBox2.Text = scenario
-        menu.btnCreate.PerformClick()
-        program.Host.Press(Ids.Addin_clrSelect)
-        ClickWith(Ids.Addin_Select, 4200, 1800)
+        Dim menu = MenuOn(scenario)
+        FlagOutlet()
         menu.ComboBox1.SelectedItem = "default"
         menu.btnRun.PerformClick()
         menu.ComboBox1.SelectedItem = scenario

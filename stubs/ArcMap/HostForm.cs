@@ -28,7 +28,7 @@ namespace ArcMapHost
             foreach (var command in host.Commands)
             {
                 var c = command;
-                var item = new ToolStripButton(c.Caption) { Tag = c, CheckOnClick = false };
+                var item = new ToolStripButton(c.Caption) { Tag = c };
                 item.Click += (s, e) => host.Press(c.Id);
                 toolbar.Items.Add(item);
             }

@@ -40,8 +40,7 @@ namespace ESRI.ArcGIS.DataSourcesRaster
         {
             get
             {
-                string ext = Path.GetExtension(FilePath);
-                string world = Path.ChangeExtension(FilePath, ext.Length < 3 ? ".wld" : ext.Substring(0, 2) + ext[ext.Length - 1] + "w");
+                string world = LocalPath.WorldFileOf(FilePath);
                 if (!File.Exists(world)) return null;
                 var v = File.ReadAllLines(world).Take(6).Select(l => double.Parse(l, CultureInfo.InvariantCulture)).ToArray();
                 using (var image = System.Drawing.Image.FromFile(FilePath))

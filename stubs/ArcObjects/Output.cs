@@ -83,8 +83,7 @@ namespace ESRI.ArcGIS.Output
             {
                 double sx = MapExtent.Width / picture.Width, sy = MapExtent.Height / picture.Height;
                 var lines = new[] { sx, 0, 0, -sy, MapExtent.XMin + sx / 2, MapExtent.YMax - sy / 2 };
-                string ext = Path.GetExtension(ExportFileName);
-                File.WriteAllLines(LocalPath.Of(Path.ChangeExtension(ExportFileName, ext.Substring(0, 2) + ext[ext.Length - 1] + "w")),
+                File.WriteAllLines(LocalPath.Of(LocalPath.WorldFileOf(ExportFileName)),
                     Array.ConvertAll(lines, v => v.ToString("R", CultureInfo.InvariantCulture)));
             }
         }

@@ -185,5 +185,12 @@ namespace ESRI.ArcGIS
     internal static class LocalPath
     {
         public static string Of(string path) { return System.IO.Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path; }
+
+        /// <summary>A picture's world file: .tfw for .tif, .pgw for .png, ...</summary>
+        public static string WorldFileOf(string picture)
+        {
+            string ext = System.IO.Path.GetExtension(picture);
+            return System.IO.Path.ChangeExtension(picture, ext.Length < 3 ? ".wld" : ext.Substring(0, 2) + ext[ext.Length - 1] + "w");
+        }
     }
 }

@@ -215,7 +215,7 @@ Partial Class CluesMenu
         'RadioButton2
         '
         Me.RadioButton2.AutoSize = True
-        Me.RadioButton2.Location = New System.Drawing.Point(100, 20)
+        Me.RadioButton2.Location = New System.Drawing.Point(125, 20)
         Me.RadioButton2.Name = "RadioButton2"
         Me.RadioButton2.Text = "Catchments"
         '

@@ -57,7 +57,10 @@ Public Class CluesMenu
     End Sub
 
     Private Sub btnCreate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreate.Click
+        ' Create_table takes the new name as the scenario first; a cancelled or failed create keeps the one before.
+        Dim current As String = g_sceneName
         Call New clsCreate(Me).Create_table()
+        If g_abort Then g_sceneName = current
     End Sub
 
     Private Sub btnErase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnErase.Click

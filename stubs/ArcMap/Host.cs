@@ -29,6 +29,8 @@ namespace ArcMapHost
         public readonly ApplicationClass Application = new ApplicationClass();
         public readonly MxDocumentClass Document = new MxDocumentClass();
         public readonly List<Command> Commands = new List<Command>();
+        /// <summary>The whole extent of the map file's layers.</summary>
+        public IEnvelope FullExtent { get; private set; }
         public NetworkAnalysisExtension NetworkAnalysis { get; private set; }
         public MapClass Map { get { return Document.Map; } }
 
@@ -66,6 +68,7 @@ namespace ArcMapHost
             }
             var extent = host.Map.LayerList.OfType<FeatureLayerClass>().Select(l => l.Extent).Aggregate((a, b) => new EnvelopeClass { XMin = Math.Min(a.XMin, b.XMin), YMin = Math.Min(a.YMin, b.YMin), XMax = Math.Max(a.XMax, b.XMax), YMax = Math.Max(a.YMax, b.YMax) });
             extent.Expand(1.05, 1.05, true);
+            host.FullExtent = extent;
             host.Map.Display.Transformation.VisibleBounds = extent;
             host.LoadAddIn(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config.esriaddinx"));
             return host;

@@ -1,9 +1,11 @@
-// Stand-in for the desktop GIS host program: its window, with one toolbar button per add-in command,
-// the map panel and a status line.
+// Stand-in for the desktop GIS host program: its window, with one toolbar button per add-in command
+// and one that shows the whole map again, the map panel and a status line.
 using System;
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using ESRI.ArcGIS.Display;
+using ESRI.ArcGIS.Geometry;
 
 namespace ArcMapHost
 {
@@ -32,6 +34,9 @@ namespace ArcMapHost
                 item.Click += (s, e) => host.Press(c.Id);
                 toolbar.Items.Add(item);
             }
+            var full = new ToolStripButton("Full extent");
+            full.Click += (s, e) => { var x = host.FullExtent; host.Map.Extent = new EnvelopeClass { XMin = x.XMin, YMin = x.YMin, XMax = x.XMax, YMax = x.YMax }; };
+            toolbar.Items.Add(full);
             Controls.Add(MapPanel);
             Controls.Add(toolbar);
             Controls.Add(status);
@@ -60,7 +65,7 @@ namespace ArcMapHost
         /// <summary>Each button is enabled as its command says; the current tool shows pressed.</summary>
         void ShowCommands()
         {
-            foreach (ToolStripButton item in toolbar.Items)
+            foreach (var item in toolbar.Items.OfType<ToolStripButton>().Where(i => i.Tag is Command))
             {
                 var c = (Command)item.Tag;
                 item.Enabled = c.Instance.Enabled;

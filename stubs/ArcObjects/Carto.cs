@@ -206,7 +206,8 @@ namespace ESRI.ArcGIS.Carto
                 Brush fill = null;
                 if (symbol is IFillSymbol fs && !(symbol is ISimpleFillSymbol sfs && sfs.Style == esriSimpleFillStyle.esriSFSNull))
                     fill = new SolidBrush(RgbColorClass.ToColor(fs.Color, Color.Transparent));
-                Painter.Draw(display.Graphics, display.Transformation, shape, shape is Nts.IPuntal ? Brushes.DarkGreen : fill, shape is Nts.ILineal ? Pens.Blue : Pens.DimGray);
+                var line = fill is SolidBrush shade ? new Pen(shade.Color, 5) : Pens.Blue;
+                Painter.Draw(display.Graphics, display.Transformation, shape, shape is Nts.IPuntal ? Brushes.DarkGreen : fill, shape is Nts.ILineal ? line : Pens.DimGray);
             }
         }
     }
@@ -496,7 +497,8 @@ namespace ESRI.ArcGIS.Carto
         }
 
         public IScreenDisplay ScreenDisplay { get { return Display; } }
-        public IEnvelope Extent { get { return Display.Transformation.VisibleBounds; } set { Display.Transformation.VisibleBounds = value; Refresh(); } }
+        /// <summary>The extent drawn: the visible bounds fitted to the panel's aspect.</summary>
+        public IEnvelope Extent { get { return Display.Transformation.DrawnBounds; } set { Display.Transformation.VisibleBounds = value; Refresh(); } }
         public tagRECT ExportFrame { get { return Display.Transformation.DeviceFrame; } }
         public void Refresh() { if (Display.Surface != null) Display.Surface.Invalidate(); }
         public void PartialRefresh(esriViewDrawPhase phase, object Data, IEnvelope envelope) { Refresh(); }

@@ -237,6 +237,7 @@ namespace ESRI.ArcGIS.Geodatabase
 
         internal static TableClass Create(WorkspaceClass owner, string name, FieldsClass schema)
         {
+            if (string.IsNullOrWhiteSpace(name)) throw new COMException("A table needs a name");
             var table = new TableClass(owner, name);
             foreach (var f in schema.List) table.fields.List.Add(f.Copy(f.Name));
             if (table.OIDIndex < 0) table.fields.List.Insert(0, new FieldClass(owner.Kind == WorkspaceKind.Shapefile ? "FID" : "OBJECTID", esriFieldType.esriFieldTypeOID));

@@ -214,6 +214,7 @@ namespace ESRI.ArcGIS.Display
         double Left { get { return (VisibleBounds.XMin + VisibleBounds.XMax) / 2 - Pixels.Width * Scale / 2; } }
         double Top { get { return (VisibleBounds.YMin + VisibleBounds.YMax) / 2 + Pixels.Height * Scale / 2; } }
 
+        public IEnvelope DrawnBounds { get { return new EnvelopeClass { XMin = Left, XMax = Left + Pixels.Width * Scale, YMin = Top - Pixels.Height * Scale, YMax = Top }; } }
         public IPoint ToMapPoint(int X, int Y) { return new PointClass { X = Left + X * Scale, Y = Top - Y * Scale }; }
         public void FromMapPoint(IPoint mapPoint, out int X, out int Y) { var p = ToPixel(mapPoint.X, mapPoint.Y); X = (int)p.X; Y = (int)p.Y; }
         public PointF ToPixel(double x, double y) { return new PointF((float)((x - Left) / Scale), (float)((Top - y) / Scale)); }
@@ -308,8 +309,8 @@ namespace ESRI.ArcGIS.Display
     [ComImport, Guid("20B3062E-4698-44AD-B399-41ADA50D22DF"), CoClass(typeof(RubberPolygonClass)), TypeLibType(TypeLibTypeFlags.FCanCreate)] public interface RubberPolygon : IRubberBand { }
 
     /// <summary>
-    /// Takes the clicks on the map panel as the vertices of a polygon until a double click. A test
-    /// hands it the polygon to return instead, through Next.
+    /// Takes the point under the mouse, then the clicks on the map panel, as the vertices of a polygon
+    /// until a double click. A test hands it the polygon to return instead, through Next.
     /// </summary>
     public class RubberPolygonClass : RubberPolygon
     {
@@ -324,6 +325,9 @@ namespace ESRI.ArcGIS.Display
             var surface = display.Surface;
             var points = new List<Nts.Coordinate>();
             bool done = false;
+            var start = surface.PointToClient(Control.MousePosition);
+            var first = display.Transformation.ToMapPoint(start.X, start.Y);
+            points.Add(new Nts.Coordinate(first.X, first.Y));
             MouseEventHandler click = (s, e) =>
             {
                 var p = display.Transformation.ToMapPoint(e.X, e.Y);

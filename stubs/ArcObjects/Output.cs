@@ -81,8 +81,10 @@ namespace ESRI.ArcGIS.Output
             Write(picture, LocalPath.Of(ExportFileName));
             if (MapExtent != null)
             {
-                double sx = MapExtent.Width / picture.Width, sy = MapExtent.Height / picture.Height;
-                var lines = new[] { sx, 0, 0, -sy, MapExtent.XMin + sx / 2, MapExtent.YMax - sy / 2 };
+                // The map extent as the map draws it on the picture: fitted to its pixels, which are square.
+                var drawn = new ESRI.ArcGIS.Display.DisplayTransformationClass { VisibleBounds = MapExtent, Pixels = picture.Size }.DrawnBounds;
+                double sx = drawn.Width / picture.Width, sy = drawn.Height / picture.Height;
+                var lines = new[] { sx, 0, 0, -sy, drawn.XMin + sx / 2, drawn.YMax - sy / 2 };
                 File.WriteAllLines(LocalPath.Of(LocalPath.WorldFileOf(ExportFileName)),
                     Array.ConvertAll(lines, v => v.ToString("R", CultureInfo.InvariantCulture)));
             }

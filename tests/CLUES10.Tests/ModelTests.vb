@@ -51,6 +51,18 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub J11_AnEmptyNameMakesNoTableAndKeepsTheScenario()
+        program.Run(Sub()
+                        Dim menu = MenuOn("default")
+                        CreateScenario(menu, "")
+                        menu.Close()
+                        Assert.False(File.Exists(Path.Combine(program.DataFolder, "clues.gdb", ".tab")))
+                        Assert.Equal("default", g_sceneName)
+                    End Sub, expectMessages:=True)
+        Assert.Equal({"A table needs a name"}, Dialogs.Messages)
+    End Sub
+
+    <Fact>
     Public Sub J13_TheRunLoadsTheTracedReachesAndRoutesThemDownstream()
         program.Run(Sub()
                         Dim menu = MenuOn("j13")

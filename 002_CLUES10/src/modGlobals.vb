@@ -137,4 +137,12 @@ Module modGlobals
     Public g_pInputPt As ESRI.ArcGIS.Geometry.IPoint
     Public sFeature As ESRI.ArcGIS.Geodatabase.IFeature
 
+    ''' <summary>
+    ''' Frees a geodatabase cursor at once, so it holds no table lock until garbage collection. A
+    ''' cursor written in .NET is no COM object and is left to the collector.
+    ''' </summary>
+    Public Sub ReleaseCursor(ByVal pCursor As Object)
+        If pCursor IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+    End Sub
+
 End Module

@@ -640,10 +640,17 @@ L0:
 
         'cycle through reaches
         pFeature = pEnumFeature.Next
+        While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> esriFeatureType.esriFTComplexEdge
+            pFeature = pEnumFeature.Next
+        End While
+        If pFeature Is Nothing Then
+            pEnumFeature.Reset()
+            pFeature = pEnumFeature.Next
+        End If
 
         Dim pFields As IFields
 
-        ' Field indexes are taken once from the class of the first selected feature and reused for
+        ' Field indexes are taken once from the class of the first selected complex edge and reused for
         ' every edge, so all edges read must share that schema. FindField returns -1 for a missing
         ' name, and reading index -1 errors into L0.
         pFields = CType(pFeature.Class, IFeatureClass).Fields
@@ -1568,6 +1575,8 @@ L0:
             pRow = pCursor.NextRow
         End While
         pCursor.Flush()
+        ReleaseCursor(pCursor)
+        pCursor = Nothing
 
         Dim pFeatureLayerDisplay As IDisplayRelationshipClass
         Dim pFeatureClass As IFeatureClass
@@ -1654,6 +1663,7 @@ L0:
 
 L0:
         MsgBox("Unexpected error:" & vbCrLf & Err.Description, MsgBoxStyle.OkOnly, "CLUES update5")
+        ReleaseCursor(pCursor)
 
         m_application.StatusBar.ProgressBar.Hide()
         FileClose(1)

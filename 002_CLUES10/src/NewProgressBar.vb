@@ -238,14 +238,14 @@ Public Class NewProgressBar
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-        Dim rect As Rectangle = e.ClipRectangle
+        Dim rect As Rectangle = ClientRectangle
 
         ' The fill width is scaled by Value/Maximum, less 4 for the 2 px inset on each side.
-        ' Example: clip width 204, Value 50, Maximum 100 gives 102 - 4 = 98.
+        ' Example: client width 204, Value 50, Maximum 100 gives 102 - 4 = 98.
         rect.Width = CInt(rect.Width * (CDbl(Value) / Maximum)) - 4
         'Draw control background
         If ProgressBarRenderer.IsSupported Then
-            ProgressBarRenderer.DrawHorizontalBar(e.Graphics, e.ClipRectangle)
+            ProgressBarRenderer.DrawHorizontalBar(e.Graphics, ClientRectangle)
         Else
             e.Graphics.DrawRectangle(Pens.Gray, 0, 0, Width, Height)
         End If
@@ -255,7 +255,7 @@ Public Class NewProgressBar
         'Draw progress bar area
         If Style <> ProgressBarStyle.Marquee Then
             ' draw progress bar background when style is not marquee
-            Using bg As New System.Drawing.Drawing2D.LinearGradientBrush(e.ClipRectangle, Color.Green, Color.Red, 0F)
+            Using bg As New System.Drawing.Drawing2D.LinearGradientBrush(ClientRectangle, Color.Green, Color.Red, 0F)
                 ' The Green/Red brush colors are replaced by InterpolationColors below.
                 Dim bcolors As New System.Drawing.Drawing2D.ColorBlend()
 
@@ -269,7 +269,7 @@ Public Class NewProgressBar
             End Using
 
             ' draw second blend shadow 
-            Using shaderBrush As New System.Drawing.Drawing2D.LinearGradientBrush(e.ClipRectangle, Color.FromArgb(147, 255, 255, 255), Color.FromArgb(0, 255, 255, 255), System.Drawing.Drawing2D.LinearGradientMode.Vertical)
+            Using shaderBrush As New System.Drawing.Drawing2D.LinearGradientBrush(ClientRectangle, Color.FromArgb(147, 255, 255, 255), Color.FromArgb(0, 255, 255, 255), System.Drawing.Drawing2D.LinearGradientMode.Vertical)
                 Dim blend As New System.Drawing.Drawing2D.ColorBlend()
 
 

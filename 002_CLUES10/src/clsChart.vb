@@ -230,9 +230,9 @@ Public Class clsChart
         Dim alias_Renamed As String = ""
         ' The field names are compared in upper case, so a difference in case alone still finds
         ' the joined field. The last match wins.
-        For j = 0 To pCatchGeoLayer.FeatureClass.Fields.FieldCount - 1
-            If UCase(pCatchGeoLayer.FeatureClass.Fields.Field(j).Name) = UCase(concatStr) Then
-                alias_Renamed = pCatchGeoLayer.FeatureClass.Fields.Field(j).AliasName
+        For j = 0 To pCatchGeoLayer.DisplayFeatureClass.Fields.FieldCount - 1
+            If UCase(pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).Name) = UCase(concatStr) Then
+                alias_Renamed = pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).AliasName
             End If
         Next j
         ' Alias index 0 is the first field added, which is the default value. Index 1 is the
@@ -240,9 +240,9 @@ Public Class clsChart
         pRenderFields.FieldAlias(0) = alias_Renamed
         pRenderFields.AddField(secondField, vbNullString)
 
-        For j = 0 To pCatchGeoLayer.FeatureClass.Fields.FieldCount - 1
-            If UCase(pCatchGeoLayer.FeatureClass.Fields.Field(j).Name) = UCase(secondField) Then
-                alias_Renamed = pCatchGeoLayer.FeatureClass.Fields.Field(j).AliasName
+        For j = 0 To pCatchGeoLayer.DisplayFeatureClass.Fields.FieldCount - 1
+            If UCase(pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).Name) = UCase(secondField) Then
+                alias_Renamed = pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).AliasName
             End If
         Next j
         pRenderFields.FieldAlias(1) = alias_Renamed
@@ -313,6 +313,8 @@ Public Class clsChart
             End If
 
         Loop
+        ReleaseCursor(Cursor)
+        Cursor = Nothing
 
         pQueryFilter = New QueryFilter
         concatLen = Len(concatStr)
@@ -327,6 +329,7 @@ Public Class clsChart
         Cursor = pDefaultTable.Search(pQueryFilter, True)
         Num = pDefaultTable.RowCount(pQueryFilter)
         iSec(1) = pDefaultTable.FindField(sField)
+        countedFeatures = 0
         With m_application.StatusBar.ProgressBar
 
             .Message = "Calculating range..."
@@ -351,6 +354,8 @@ Public Class clsChart
             End If
 
         Loop
+        ReleaseCursor(Cursor)
+        Cursor = Nothing
 
         m_application.StatusBar.ProgressBar.Hide()
 
@@ -471,6 +476,7 @@ Public Class clsChart
         Exit Sub
 
 err:
+        ReleaseCursor(Cursor)
         MsgBox("Error-Make_Chart" & vbCrLf & Err.Description, MsgBoxStyle.OkOnly, "CLUES")
 
     End Sub

@@ -69,6 +69,8 @@ Public Class clsCreate
         End With
 
         Dim pTable As ESRI.ArcGIS.Geodatabase.ITable = Nothing
+        Dim pCursor As ICursor = Nothing
+        Dim pInsertCursor As ICursor = Nothing
         Dim pDisRelClass As ESRI.ArcGIS.Carto.IDisplayRelationshipClass
         If CheckGdbTableExists(w_path, ts_name) = False Then 'checks to see if the requested table already exists
             Dim pFieldEdit As IFieldEdit
@@ -704,14 +706,12 @@ Public Class clsCreate
             Dim pFeatureLayer As IGeoFeatureLayer
             Dim vCount As Integer
             Dim vIndex As Integer
-            Dim pCursor As ICursor
             Dim pRowBuffer As IRowBuffer
             Dim StartValue As Short
             Dim CheckValue As Short
             Dim CatValue As Short
             Dim pRow As IRow
             Dim lyr_name1 As String
-            Dim pInsertCursor As ICursor
             Dim progvalue As Short
 
             lyr_name1 = "catchment"
@@ -769,6 +769,10 @@ Public Class clsCreate
             ' the same table by name.
             pInsertCursor.Flush()
             pCursor.Flush()
+            ReleaseCursor(pInsertCursor)
+            pInsertCursor = Nothing
+            ReleaseCursor(pCursor)
+            pCursor = Nothing
         Else
             ' Answering Yes keeps the existing rows and schema. Upd_table then rewrites land use
             ' and default fields only in the rows it matches, and all other fields keep their
@@ -789,9 +793,10 @@ Public Class clsCreate
         If g_abort = True Then Exit Sub
 
         ' Upd_table reads the scenario name from TextBox2 again, so the box must be cleared only
-        ' after it returns. Upd_table shows its own errors and returns normally, so LoopTables and
-        ' the clearing below run even after a failed update.
+        ' after it returns. Upd_table shows its own errors and sets g_abort, so a failed update
+        ' skips LoopTables and the clearing below.
         Upd_table()
+        If g_abort = True Then Exit Sub
 
         LoopTables("catchment", m_frm.ComboBox1)
         m_frm.TextBox2.Text = ""
@@ -799,6 +804,8 @@ Public Class clsCreate
         Exit Sub
 Err_Handler:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Table")
+        ReleaseCursor(pInsertCursor)
+        ReleaseCursor(pCursor)
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
     End Sub
@@ -1175,6 +1182,8 @@ Err_Handler:
             End While
             ' Pending updates are pushed before the table is handed to Add_StdTable.
             pUpdateCursor.Flush()
+            ReleaseCursor(pUpdateCursor)
+            pUpdateCursor = Nothing
 
             ' Add_StdTable receives the table only after every row has been flushed.
             Add_StdTable(SceneTable)
@@ -1184,10 +1193,12 @@ Err_Handler:
             irisfeat = Nothing
             Exit Sub
 
-' g_abort is not set here, unlike the missing-table path above, so Create_table carries on after
-' an update error.
+' g_abort is set here, as in the missing-table path above, so Create_table stops after an update
+' error.
 Err_Handler:
             MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Updating Table")
+            g_abort = True
+            ReleaseCursor(pUpdateCursor)
             ' Shows pHYDSEQ(len). During the read loop this is the HYDSEQ of the reach being read,
             ' or 0 if reading HYDSEQ itself failed. After the sort it is whatever the sort left in
             ' the last slot.

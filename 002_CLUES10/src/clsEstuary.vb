@@ -252,14 +252,16 @@ Public Class clsEstuary
             FCID = CType(pFeature.Class, IFeatureClass).FeatureClassID
             lngFID = pFeature.OID
 
-            pNetElements.GetEIDs(FCID, lngFID, esriElementType.esriETEdge)
+            Dim pEdgeEIDs As IEnumNetEID = pNetElements.GetEIDs(FCID, lngFID, esriElementType.esriETEdge)
+            pEdgeEIDs.Reset()
+            Dim lngEID As Integer = pEdgeEIDs.Next()
 
             Dim strtjunc As Integer
             Dim endjunc As Integer
             Dim subid As Integer
 
-            If pNetElements.IsValidElement(lngFID, esriElementType.esriETEdge) Then
-                pNetElements.QueryIDs(lngFID, esriElementType.esriETEdge, strtjunc, endjunc, subid)
+            If pNetElements.IsValidElement(lngEID, esriElementType.esriETEdge) Then
+                pNetElements.QueryIDs(lngEID, esriElementType.esriETEdge, strtjunc, endjunc, subid)
                 'This is an Edge Flag; hence use the EdgeFlagDisplayClass object.
                 pEdgeFlag = New EdgeFlagDisplay
 

@@ -541,7 +541,9 @@ ErrorCondition:
         End While
 
 
+        outFCursor.Flush()
         inFBuffer = Nothing
+        ReleaseCursor(outFCursor)
         outFCursor = Nothing
 
         CreateIndexes(targetFClass, pFeatureClass2)
@@ -1484,8 +1486,8 @@ ByVal string_RasterWorkspace As String, ByVal int32_NumberOfCells As Int32) As I
         wshdd_base = pFiletrWS.OpenFromFile(lpath, 0) 'get the workspace
         pFtrWS = wshdd_base
 
-        ' From here to the end, errors are skipped instead of jumping to ErrorCondition. A missing
-        ' class therefore leaves wshdd_base_file Nothing.
+        ' From here to the geoprocessing steps, errors are skipped instead of jumping to
+        ' ErrorCondition. A missing class therefore leaves wshdd_base_file Nothing.
         On Error Resume Next
 
         wshdd_base_file = pFtrWS.OpenFeatureClass("updateX")
@@ -1519,6 +1521,7 @@ ByVal string_RasterWorkspace As String, ByVal int32_NumberOfCells As Int32) As I
 
         End If
 
+        On Error GoTo ErrorCondition
         ' The scenario shapefile is read from the current directory, and its polygons replace
         ' agri_lcdb3 where they overlap.
         update.in_features = lpath & "\" & erase_lu

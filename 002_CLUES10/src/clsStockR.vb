@@ -281,7 +281,8 @@ L0:
         selCount = pMap.SelectionCount
         g_selected = selCount
         ' With nothing selected it returns before the averages are reset, so g_adairy etc. keep
-        ' earlier values, and g_abort is left as it was.
+        ' earlier values, and g_abort is cleared.
+        g_abort = False
         If selCount = 0 Then
             MsgBox("No reaches selected - import factors from file/reset stocking rates")
             Exit Sub
@@ -304,8 +305,8 @@ L0:
         pEnumFeatSetup.AllFields = True
         pFeature = pFeatSelection.Next
         Dim pFields As ESRI.ArcGIS.Geodatabase.IFields
-        ' Field indexes come from the class of the first selected feature and are reused for every
-        ' edge in the loop.
+        ' Field indexes come from the class of the first selected feature and are looked up again
+        ' for each edge in the loop.
         pFields = pFeature.Class.Fields
         Dim findex As Integer
         findex = pFields.FindField("NZREACH")
@@ -337,6 +338,11 @@ L0:
                 ' multiples of 5.
                 Dim perc As Integer = Int((rec / selCount) * 100)
                 If perc Mod 5 = 0 Then m_application.StatusBar.ProgressBar.Position = perc
+                pFields = pFeature.Class.Fields
+                findex = pFields.FindField("NZREACH")
+                indexH = pFields.FindField("HYDSEQ")
+                indexR = pFields.FindField("REGCODE")
+                indexS = pFields.FindField("SLOPE")
                 reachno = pFeature.Value(findex)
                 hydseq = pFeature.Value(indexH)
                 ' REGCODE is read as Double, so fractional values are binned too. Example: 15.5

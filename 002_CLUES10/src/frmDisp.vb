@@ -323,8 +323,12 @@ Public Class frmDisp
             While Not RowBuf Is Nothing
                 Kount = RowBuf.Value(inTable.FindField("NZREACH"))
                 ' Each pair is checked on NZREACH; the first mismatch stops the export.
-                If (Kount <> CDbl(defRowBuf.Value(defInTable.FindField("NZREACH")))) Then
+                If (defRowBuf Is Nothing) OrElse (Kount <> CDbl(defRowBuf.Value(defInTable.FindField("NZREACH")))) Then
                     MsgBox("Rows not in sync, Ensure stream network selected and/or scenario overlaid")
+                    FileClose(2)
+                    defCursor = Nothing
+                    yieldCursor = Nothing
+                    GC.Collect()
                     Exit Sub
                 End If
 

@@ -92,6 +92,7 @@ Public Class identifyDlg
         pTab = pFWspc.OpenTable(sTable)
         If pTab Is Nothing Then
             MsgBox("Default does not exist..create one")
+            Me.listView1.EndUpdate()
             Exit Sub
         End If
         Dim pQF As IQueryFilter
@@ -101,17 +102,26 @@ Public Class identifyDlg
         pQF.WhereClause = "NZREACH = " & pnzR
         Dim pRow As IRow
         ' Only the first matching row is read, so duplicate reach ids are ignored. The cursor
-        ' recycles rows, so the row is read before any further NextRow call.
-        pRow = pTab.Search(pQF, True).NextRow
+        ' does not recycle rows, so the row stays valid after the cursor is released.
+        Dim pCursor As ICursor = pTab.Search(pQF, False)
+        pRow = pCursor.NextRow
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         sTable = CLUES10.g_sceneName
         Dim pSTab As ITable
         pSTab = pFWspc.OpenTable(sTable)
         If pSTab Is Nothing Then
             MsgBox("Scenario does not exist..create one")
+            Me.listView1.EndUpdate()
             Exit Sub
         End If
         Dim pSRow As IRow
-        pSRow = pSTab.Search(pQF, True).NextRow
+        pCursor = pSTab.Search(pQF, False)
+        pSRow = pCursor.NextRow
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        If pRow Is Nothing OrElse pSRow Is Nothing Then
+            Me.listView1.EndUpdate()
+            Exit Sub
+        End If
         ' When the scenario is "default", both lookups hit the same table, so only the .default
         ' rows are listed.
         If CLUES10.g_sceneName = "default" Then
@@ -401,7 +411,7 @@ ErrHandler:
         Next
         ' The area passes through "0.000" text before use as the per-hectare divisor; for example,
         ' 12.34567 becomes "12.346" and then 12.346.
-        pCarea = ConvertWRTNull(pCarea_cell)
+        pCarea = If(IsDBNull(pCarea_cell), 0, CDbl(ConvertWRTNull(pCarea_cell)))
 
         Me.listView1.Columns.Clear()
 
@@ -421,22 +431,28 @@ ErrHandler:
         pTab = pFWspc.OpenTable(sTable)
         If pTab Is Nothing Then
             MsgBox("Default does not exist..create one")
+            Me.listView1.EndUpdate()
             Exit Sub
         End If
         Dim pQF As IQueryFilter
         pQF = New QueryFilter
         pQF.WhereClause = "NZREACH = " & pnzR
         Dim pRow As IRow
-        pRow = pTab.Search(pQF, True).NextRow
+        Dim pCursor As ICursor = pTab.Search(pQF, False)
+        pRow = pCursor.NextRow
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         sTable = CLUES10.g_sceneName
         Dim pSTab As ITable
         pSTab = pFWspc.OpenTable(sTable)
         If pSTab Is Nothing Then
             MsgBox("Scenario does not exist..create one")
+            Me.listView1.EndUpdate()
             Exit Sub
         End If
         Dim pSRow As IRow
-        pSRow = pSTab.Search(pQF, True).NextRow
+        pCursor = pSTab.Search(pQF, False)
+        pSRow = pCursor.NextRow
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
 
         ' In VB.NET the trailing As Double types every array in the list. Each array holds indices
         ' 0 to 2: index 0 is the default value and index 1 the scenario value.
@@ -563,59 +579,59 @@ ErrHandler:
             sField = "Revenue.default"
             econ_attrib((sField), ConvertCurr(drevenue(0)), ConvertCurr(drevenue(0) / pCarea), ConvertCurr(drevenue(0) / dftedef))
             sField = "Revenue." & CLUES10.g_sceneName
-            econ_attrib((sField), ConvertCurr(drevenue(0)), ConvertCurr(drevenue(0) / pCarea), ConvertCurr(drevenue(0) / dftedef))
+            econ_attrib((sField), ConvertCurr(drevenue(1)), ConvertCurr(drevenue(1) / pCarea), ConvertCurr(drevenue(1) / dftescen))
             sField = "Farm Expenses.default"
             econ_attrib((sField), ConvertCurr(dfarmexpend(0)), ConvertCurr(dfarmexpend(0) / pCarea), ConvertCurr(dfarmexpend(0) / dftedef))
             sField = "Farm Expenses." & CLUES10.g_sceneName
-            econ_attrib((sField), ConvertCurr(dfarmexpend(0)), ConvertCurr(dfarmexpend(0) / pCarea), ConvertCurr(dfarmexpend(0) / dftedef))
+            econ_attrib((sField), ConvertCurr(dfarmexpend(1)), ConvertCurr(dfarmexpend(1) / pCarea), ConvertCurr(dfarmexpend(1) / dftescen))
             sField = "Total GDP.default"
             econ_attrib((sField), ConvertCurr(dtotalGDP(0)), ConvertCurr(dtotalGDP(0) / pCarea), ConvertCurr(dtotalGDP(0) / dftedef))
             sField = "Total GDP." & CLUES10.g_sceneName
-            econ_attrib((sField), ConvertCurr(dtotalGDP(0)), ConvertCurr(dtotalGDP(0) / pCarea), ConvertCurr(dtotalGDP(0) / dftedef))
+            econ_attrib((sField), ConvertCurr(dtotalGDP(1)), ConvertCurr(dtotalGDP(1) / pCarea), ConvertCurr(dtotalGDP(1) / dftescen))
             sField = "Cash surplus.default"
             econ_attrib((sField), ConvertCurr(dcashsurp(0)), ConvertCurr(dcashsurp(0) / pCarea), ConvertCurr(dcashsurp(0) / dftedef))
             sField = "Cash surplus." & CLUES10.g_sceneName
-            econ_attrib((sField), ConvertCurr(dcashsurp(0)), ConvertCurr(dcashsurp(0) / pCarea), ConvertCurr(dcashsurp(0) / dftedef))
+            econ_attrib((sField), ConvertCurr(dcashsurp(1)), ConvertCurr(dcashsurp(1) / pCarea), ConvertCurr(dcashsurp(1) / dftescen))
             sField = "On Farm FTE.default"
             econ_attrib((sField), doffte(0), ConvertWRTNull(doffte(0) / pCarea), ConvertWRTNull(doffte(0) / dftedef))
             sField = "On Farm FTE." & CLUES10.g_sceneName
-            econ_attrib((sField), doffte(0), ConvertWRTNull(doffte(0) / pCarea), ConvertWRTNull(doffte(0) / dftedef))
+            econ_attrib((sField), doffte(1), ConvertWRTNull(doffte(1) / pCarea), ConvertWRTNull(doffte(1) / dftescen))
             sField = "Total FTE.default"
             econ_attrib((sField), dfte(0), ConvertWRTNull(dfte(0) / pCarea), ConvertWRTNull(dfte(0) / dftedef))
             sField = "Total FTE." & CLUES10.g_sceneName
-            econ_attrib((sField), dfte(0), ConvertWRTNull(dfte(0) / pCarea), ConvertWRTNull(dfte(0) / dftedef))
+            econ_attrib((sField), dfte(1), ConvertWRTNull(dfte(1) / pCarea), ConvertWRTNull(dfte(1) / dftescen))
             sField = "Fossil fuel(GJ).default"
             econ_attrib((sField), dfossfuel(0), ConvertWRTNull(dfossfuel(0) / pCarea), ConvertWRTNull2(dfossfuel(0) / dftedef))
             sField = "Fossil fuel(GJ)." & CLUES10.g_sceneName
-            econ_attrib((sField), dfossfuel(0), ConvertWRTNull(dfossfuel(0) / pCarea), ConvertWRTNull2(dfossfuel(0) / dftedef))
+            econ_attrib((sField), dfossfuel(1), ConvertWRTNull(dfossfuel(1) / pCarea), ConvertWRTNull2(dfossfuel(1) / dftescen))
             sField = "Total energy use(GJ).default"
             econ_attrib((sField), denergy_oth(0), ConvertWRTNull(denergy_oth(0) / pCarea), ConvertWRTNull(denergy_oth(0) / dftedef))
             sField = "Total energy use(GJ)." & CLUES10.g_sceneName
-            econ_attrib((sField), denergy_oth(0), ConvertWRTNull(denergy_oth(0) / pCarea), ConvertWRTNull(denergy_oth(0) / dftedef))
+            econ_attrib((sField), denergy_oth(1), ConvertWRTNull(denergy_oth(1) / pCarea), ConvertWRTNull(denergy_oth(1) / dftescen))
             sField = "Energy produced by farm(GJ).default"
             econ_attrib((sField), denergy(0), ConvertWRTNull(denergy(0) / pCarea), ConvertWRTNull(denergy(0) / dftedef))
             sField = "Energy produced by farm(GJ)." & CLUES10.g_sceneName
-            econ_attrib((sField), denergy(0), ConvertWRTNull(denergy(0) / pCarea), ConvertWRTNull(denergy(0) / dftedef))
+            econ_attrib((sField), denergy(1), ConvertWRTNull(denergy(1) / pCarea), ConvertWRTNull(denergy(1) / dftescen))
             sField = "Protein(t).default"
             econ_attrib((sField), dproteins(0), ConvertWRTNull(dproteins(0) / pCarea), ConvertWRTNull(dproteins(0) / dftedef))
             sField = "Protein(t)." & CLUES10.g_sceneName
-            econ_attrib((sField), dproteins(0), ConvertWRTNull(dproteins(0) / pCarea), ConvertWRTNull(dproteins(0) / dftedef))
+            econ_attrib((sField), dproteins(1), ConvertWRTNull(dproteins(1) / pCarea), ConvertWRTNull(dproteins(1) / dftescen))
             sField = "Direct GHG(co2 equiv t).default"
             econ_attrib((sField), ddghg(0), ConvertWRTNull(ddghg(0) / pCarea), ConvertWRTNull(ddghg(0) / dftedef))
             sField = "Direct GHG(co2 equiv t)." & CLUES10.g_sceneName
-            econ_attrib((sField), ddghg(0), ConvertWRTNull(ddghg(0) / pCarea), ConvertWRTNull(ddghg(0) / dftedef))
+            econ_attrib((sField), ddghg(1), ConvertWRTNull(ddghg(1) / pCarea), ConvertWRTNull(ddghg(1) / dftescen))
             sField = "Total GHG(co2 equiv t).default"
             econ_attrib((sField), dtghg(0), ConvertWRTNull(dtghg(0) / pCarea), ConvertWRTNull(dtghg(0) / dftedef))
             sField = "Total GHG(co2 equiv t)." & CLUES10.g_sceneName
-            econ_attrib((sField), dtghg(0), ConvertWRTNull(dtghg(0) / pCarea), ConvertWRTNull(dtghg(0) / dftedef))
+            econ_attrib((sField), dtghg(1), ConvertWRTNull(dtghg(1) / pCarea), ConvertWRTNull(dtghg(1) / dftescen))
             sField = "Transport.default"
             econ_attrib((sField), ConvertCurr(dtrans(0)), ConvertCurr(dtrans(0) / pCarea), ConvertCurr(dtrans(0) / dftedef))
             sField = "Transport." & CLUES10.g_sceneName
-            econ_attrib((sField), ConvertCurr(dtrans(0)), ConvertCurr(dtrans(0) / pCarea), ConvertCurr(dtrans(0) / dftedef))
+            econ_attrib((sField), ConvertCurr(dtrans(1)), ConvertCurr(dtrans(1) / pCarea), ConvertCurr(dtrans(1) / dftescen))
             sField = "Local govt revenue.default"
             econ_attrib((sField), ConvertCurr(dlgr(0)), ConvertCurr(dlgr(0) / pCarea), ConvertCurr(dlgr(0) / dftedef))
             sField = "Local govt revenue." & CLUES10.g_sceneName
-            econ_attrib((sField), ConvertCurr(dlgr(0)), ConvertCurr(dlgr(0) / pCarea), ConvertCurr(dlgr(0) / dftedef))
+            econ_attrib((sField), ConvertCurr(dlgr(1)), ConvertCurr(dlgr(1) / pCarea), ConvertCurr(dlgr(1) / dftescen))
 
         End If
 

@@ -4,7 +4,7 @@ Module modGlobals
     ''' This changes the native DLL search path, so it must run before the first call into
     ''' soverlay.dll or the estuary library.
     ''' </summary>
-    Public Declare Function SetDllDirectoryA Lib "kernel32" (ByVal lpPathName As String) As Long
+    Public Declare Function SetDllDirectoryA Lib "kernel32" (ByVal lpPathName As String) As Integer
     ''' <summary>
     ''' The string goes as ANSI by value, and its length travels separately; callers must keep the
     ''' two consistent.

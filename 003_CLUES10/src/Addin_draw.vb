@@ -56,6 +56,7 @@ Public Class Addin_draw
         ' Graph_Feat has no error handler, so a failure here, a missing lcmask layer or a failed
         ' CreateFeature raises out of OnMouseDown.
         pPolygonGeometry = pRubberBand.TrackNew(pScreenDisplay, Nothing)
+        If pPolygonGeometry Is Nothing OrElse pPolygonGeometry.IsEmpty Then Exit Sub
 
         Dim pRgbColor As IRgbColor
         Dim pSimpleFillSymbol As ISimpleFillSymbol

@@ -171,7 +171,7 @@ Public Class Addin_identify
         dClosestPoly = -1
         dClosest = -1
         'test for any select features or points to the input point
-        pProximityOp = pEnv
+        pProximityOp = pSearchPt
         For lCount = 1 To pSelected.Count
             pFeature = pSelected(lCount)
             pFeatGeometry = pFeature.Shape

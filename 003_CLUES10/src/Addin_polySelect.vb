@@ -113,6 +113,7 @@ Public Class Addin_polySelect
         ' The user draws the polygon here. This runs before On Error is set, so a failure while
         ' tracking is not caught by errHandler in this sub.
         pRectangleGeometry = pRubberBand.TrackNew(pScreenDisplay, Nothing)
+        If pRectangleGeometry Is Nothing OrElse pRectangleGeometry.IsEmpty Then Exit Sub
 
         Dim pBoxSymbol As ISimpleFillSymbol = New SimpleFillSymbol
         Dim pBoxColor As IRgbColor = New RgbColor
@@ -267,6 +268,8 @@ Public Class Addin_polySelect
             pFeatureC = pTermFeatureCursor.NextFeature()
 
         Loop
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pTermFeatureCursor)
+        pTermFeatureCursor = Nothing
 
         ' Redraws the graphics phase so the new junction flags appear before the trace runs.
         pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
@@ -279,6 +282,7 @@ Public Class Addin_polySelect
 
         If ipTraceFlowSolver Is Nothing Then
             MsgBox("No Network present")
+            RestoreLayers(pMap, pTerminalLayer)
             Exit Sub
         End If
 
@@ -386,11 +390,28 @@ errHandler:
         'unselect all features and ensure layers are set to selectable again
 
         pMap.ClearSelection()
-        pFeatureLayer.Visible = False
+        If Not pTermFeatureCursor Is Nothing Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTermFeatureCursor)
+            pTermFeatureCursor = Nothing
+        End If
+        If Not pFeatureLayer Is Nothing Then
+            RestoreLayers(pMap, pTerminalLayer)
+        End If
         MsgBox("Error in Select_Polyfeat" & vbCrLf & Err.Description, , "CLUES")
         'refresh map before exiting sub 
         pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
 
+    End Sub
+
+    Private Sub RestoreLayers(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByVal pTerminalLayer As ESRI.ArcGIS.Carto.ILayer)
+        Dim pLayer As IFeatureLayer
+        If Not pTerminalLayer Is Nothing Then
+            pTerminalLayer.Visible = False
+        End If
+        pLayer = pMap.Layer(GetLayerByNumber(pMap, "nzcoast"))
+        pLayer.Selectable = True
+        pLayer = pMap.Layer(GetLayerByNumber(pMap, "catchment"))
+        pLayer.Selectable = True
     End Sub
 
     ''' <summary>

@@ -175,9 +175,9 @@ Public Class Addin_setBar2
             .FeatureClassID = pFCID
             .FID = pFid
             .SubID = lSubID
-            ' The symbol is drawn at the raw click, while its place on the network comes from
-            ' Percentage.
-            .Geometry = pInputPoint
+            ' The symbol is drawn at the snapped point on the edge, while its place on the network
+            ' comes from Percentage.
+            .Geometry = pOutPt
             .Symbol = CType(m_pBarriersymbol, ISymbol)
         End With
 

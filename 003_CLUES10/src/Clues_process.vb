@@ -363,12 +363,14 @@ L0:
             pWks = pDataset.Workspace
             If pWks Is Nothing Then
                 MsgBox("cannot find workspace")
+                g_abort = True
                 Exit Sub
             End If
             pFeatWS = pWks
             pTable = pFeatWS.OpenTable(objectName)
             If pTable Is Nothing Then
                 MsgBox("Scenario does not exist..create one")
+                g_abort = True
                 Exit Sub
             End If
             'set objectClass based on table
@@ -405,9 +407,16 @@ L0:
         doOnceW = True
         ' Loading all fields lets the many Value reads below be served from the selected features.
         pEnumFeatureSetup.AllFields = True
-        ' Field positions are looked up once, from the class of the first selected feature, and
-        ' reused for every feature written below.
+        ' Field positions are looked up once, from the class of the first selected complex edge,
+        ' and reused for every feature written below.
         pFeature = pEnumGeoFeature.Next
+        Do While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> esriFeatureType.esriFTComplexEdge
+            pFeature = pEnumGeoFeature.Next
+        Loop
+        If pFeature Is Nothing Then
+            pEnumGeoFeature.Reset()
+            pFeature = pEnumGeoFeature.Next
+        End If
         pFeatureClass = pFeature.Class
         pFields = pFeatureClass.Fields
         idfield = pFields.FindField("NZREACH")

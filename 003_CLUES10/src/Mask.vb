@@ -45,7 +45,7 @@ Public Class Mask
         maskLayer = currentMap.Layer(layerCount)
 
         'make source maskLayer layer file
-        strFileName = CurDir() & "\" & "lcmask"
+        strFileName = CurDir() & "\" & newMaskFileName
         lyrGxFile = New GxLayer
         lyrGxFile.Path = strFileName
         gxLayerMask = lyrGxFile

@@ -85,6 +85,7 @@ ErrHandler:
             End If
         End If
 
+        Try
         Dim pActiveView As IActiveView
         pActiveView = My.ArcMap.Document.ActiveView
 
@@ -139,10 +140,12 @@ ErrHandler:
                Microsoft.VisualBasic.Right(Split(pExport.Filter, "|")(1), _
                                            Len(Split(pExport.Filter, "|")(1)) - 2) & ".", "Export Active View Sample")
         pExport.Cleanup()
+        Finally
         If bFontSmoothing Then
             EnableFontSmoothing()
             bFontSmoothing = False
         End If
+        End Try
     End Sub
 
     ''' <summary>
@@ -908,6 +911,7 @@ ErrHandler:
         sNewGifName = g_ImageName
         If IsNothing(g_ImageName) Or IsDBNull(g_ImageName) Then
             MsgBox("Enter a file name")
+            Exit Sub
         ElseIf InStr(g_ImageName, ".tif") = 0 Then
             exporter.ExportFileName = g_ImageName & "." & Microsoft.VisualBasic.Right(exporter.Filter, 3)
             sNewGifName = g_ImageName & "." & Microsoft.VisualBasic.Right(exporter.Filter, 3)
@@ -1198,7 +1202,7 @@ errHandler1:
         ifid = pFeature.Value(lfIndex)
         pFeature.Value(lFIDIndex) = ifid + 1
         pFeature.Value(lLulookupIndex) = g_landUse
-        pFeature.Value(lPercIndex) = 100.0
+        If lPercIndex > 0 Then pFeature.Value(lPercIndex) = 100.0
         pFeature.Store()
 
 
@@ -1442,7 +1446,7 @@ ErrHandler:
 
         m_pNetElements = m_pGeometricNetwork.Network
 
-        If Not m_pNetElements.IsValidElement(m_lEID, esriElementType.esriETJunction) Then
+        If Not m_pNetElements.IsValidElement(m_lEID, esriElementType.esriETEdge) Then
             Beep()
             m_application.StatusBar.Message(0) = "No edge feature found at this location"
             Exit Sub
@@ -2381,6 +2385,7 @@ errHandler1:
         ' The returned number is used as a top-level map index, so the HydroEdge layer must sit
         ' directly in the map, not inside a group layer.
         iAnoLayer = GetLayerByNumber(pMap, sAnoName)
+        If UCase(pMap.Layer(iAnoLayer).Name) <> UCase(sAnoName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim pFeatureL As IFeatureLayer
         pFeatureL = pMap.Layer(iAnoLayer)
         Dim pFeatClass As IFeatureClass
@@ -2490,6 +2495,8 @@ ErrHandler1:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Source Table N")
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
+        FileClose(1)
+        If Not pDTRel Is Nothing Then pDTRel.DisplayRelationshipClass(Nothing, ESRI.ArcGIS.Geodatabase.esriJoinType.esriLeftOuterJoin)
 
 
     End Sub
@@ -2983,6 +2990,7 @@ ErrHandler1:
 
         sAnoName = "HydroEdge"
         iAnoLayer = GetLayerByNumber(pMap, sAnoName)
+        If UCase(pMap.Layer(iAnoLayer).Name) <> UCase(sAnoName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim pFeatureL As IFeatureLayer
         pFeatureL = pMap.Layer(iAnoLayer)
         Dim pFeatClass As IFeatureClass
@@ -3071,6 +3079,8 @@ ErrHandler1:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Source TableP")
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
+        FileClose(1)
+        If Not pDTRel Is Nothing Then pDTRel.DisplayRelationshipClass(Nothing, ESRI.ArcGIS.Geodatabase.esriJoinType.esriLeftOuterJoin)
 
     End Sub
     Public Sub Create_sourcetableSed()
@@ -3468,6 +3478,7 @@ ErrHandler1:
 
         sAnoName = "HydroEdge"
         iAnoLayer = GetLayerByNumber(pMap, sAnoName)
+        If UCase(pMap.Layer(iAnoLayer).Name) <> UCase(sAnoName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim pFeatureL As IFeatureLayer
         pFeatureL = pMap.Layer(iAnoLayer)
         Dim pFeatClass As IFeatureClass
@@ -3556,6 +3567,8 @@ ErrHandler1:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Source Table Sed")
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
+        FileClose(1)
+        If Not pDTRel Is Nothing Then pDTRel.DisplayRelationshipClass(Nothing, ESRI.ArcGIS.Geodatabase.esriJoinType.esriLeftOuterJoin)
 
 
     End Sub

@@ -228,7 +228,7 @@ Public Class NewProgressBar
 
         ' determine widths for visual effects which correspond to
         ' value of percentage
-        Dim vRectangle As Rectangle = e.ClipRectangle
+        Dim vRectangle As Rectangle = Me.ClientRectangle
         ' Fill width is proportional to progress, less 4 for the 2 px inset on each side. Width
         ' 204, Value 50, Maximum 100 gives 102 - 4 = 98. A Maximum of zero makes the ratio
         ' infinite and CInt throws.
@@ -238,7 +238,7 @@ Public Class NewProgressBar
         ' ProgressBarRenderer
         If ProgressBarRenderer.IsSupported Then
             ' The native bar is drawn first so the gradient fill lands on top of it.
-            ProgressBarRenderer.DrawHorizontalBar(e.Graphics, e.ClipRectangle)
+            ProgressBarRenderer.DrawHorizontalBar(e.Graphics, Me.ClientRectangle)
         Else
             e.Graphics.DrawRectangle(Pens.Gray, 0, 0, Width,
               Height)
@@ -249,9 +249,9 @@ Public Class NewProgressBar
         vRectangle.Height = vRectangle.Height - 4
 
         If Style <> ProgressBarStyle.Marquee Then
-            ' The gradient spans the whole clip rectangle, not just the fill, so the colour at the
+            ' The gradient spans the whole client area, not just the fill, so the colour at the
             ' fill's end shows how far along it is. At 55% the fill ends on Color2.
-            Using br As New LinearGradientBrush(e.ClipRectangle, Color.Green, Color.Red, 0.0F)
+            Using br As New LinearGradientBrush(Me.ClientRectangle, Color.Green, Color.Red, 0.0F)
                 Dim cb As New ColorBlend
                 cb.Colors = New Color() {Me.Color1, Me.Color2, Me.Color3}
                 cb.Positions = New Single() {Me.Position1, Me.Position2, Me.Position3}
@@ -264,7 +264,7 @@ Public Class NewProgressBar
             End Using
 
             ' draw first highlight
-            Using br As New LinearGradientBrush(e.ClipRectangle, Color.FromArgb(147, 255, 255, 255), Color.FromArgb(0, 255, 255, 255), LinearGradientMode.Vertical)
+            Using br As New LinearGradientBrush(Me.ClientRectangle, Color.FromArgb(147, 255, 255, 255), Color.FromArgb(0, 255, 255, 255), LinearGradientMode.Vertical)
                 ' White highlight fading top to bottom: alpha 40, peaking at 147 at 12%, back to
                 ' 40 at 39%, then 0.
                 Dim cb As New ColorBlend

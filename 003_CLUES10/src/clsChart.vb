@@ -239,21 +239,21 @@ Public Class clsChart
         pDefRendFields = pDefChartRend
         pDefRendFields.AddField(sChartField, vbNullString)
         sFldAlias = ""
-        For iMapLayer = 0 To pDefGeoLayer.FeatureClass.Fields.FieldCount - 1
+        For iMapLayer = 0 To pDefGeoLayer.DisplayFeatureClass.Fields.FieldCount - 1
             ' The match is case-insensitive and the loop does not exit, so the last matching field
             ' wins. With no match the alias stays empty.
-            If UCase(pDefGeoLayer.FeatureClass.Fields.Field(iMapLayer).Name) = UCase(sChartField) Then
-                sFldAlias = pDefGeoLayer.FeatureClass.Fields.Field(iMapLayer).AliasName
+            If UCase(pDefGeoLayer.DisplayFeatureClass.Fields.Field(iMapLayer).Name) = UCase(sChartField) Then
+                sFldAlias = pDefGeoLayer.DisplayFeatureClass.Fields.Field(iMapLayer).AliasName
             End If
         Next iMapLayer
         pDefRendFields.FieldAlias(0) = sFldAlias
         'Add the scenario field
         pDefRendFields.AddField(sChartField2, vbNullString)
         '
-        For iMapLayer = 0 To pDefGeoLayer.FeatureClass.Fields.FieldCount - 1
+        For iMapLayer = 0 To pDefGeoLayer.DisplayFeatureClass.Fields.FieldCount - 1
             ' With no match, sFldAlias keeps the default field's alias from the loop above.
-            If UCase(pDefGeoLayer.FeatureClass.Fields.Field(iMapLayer).Name) = UCase(sChartField2) Then
-                sFldAlias = pDefGeoLayer.FeatureClass.Fields.Field(iMapLayer).AliasName
+            If UCase(pDefGeoLayer.DisplayFeatureClass.Fields.Field(iMapLayer).Name) = UCase(sChartField2) Then
+                sFldAlias = pDefGeoLayer.DisplayFeatureClass.Fields.Field(iMapLayer).AliasName
             End If
         Next iMapLayer
         pDefRendFields.FieldAlias(1) = sFldAlias
@@ -321,9 +321,12 @@ Public Class clsChart
         strExpr = Right(sChartField, strSize)
         pQFilter.AddField(strExpr)
         pQFilter.WhereClause = strExpr & " >= 0"
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        pCursor = Nothing
         pCursor = sloadTable.Search(pQFilter, True)
         totalCount = sloadTable.RowCount(pQFilter)
         fldIdx(1) = sloadTable.FindField(strExpr)
+        tmpcount = 0
         '
         pStepPro = m_application.StatusBar.ProgressBar
         pStepPro.Message = "Calculating range..."
@@ -340,13 +343,15 @@ Public Class clsChart
             If thisVal > maxValue Then maxValue = thisVal
             'iteration
             pTempRowBuf = pCursor.NextRow
-            ' tmpcount is not reset. It keeps counting from the scenario pass.
+            ' tmpcount was reset before this pass, so it counts from zero.
             tmpcount += 1
             val = Int(tmpcount / totalCount * 100)
             If (val Mod 5 = 0) Then
                 m_application.StatusBar.ProgressBar.Position = val
             End If
         End While
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        pCursor = Nothing
         m_application.StatusBar.ProgressBar.Hide()
         ' A zero or negative maximum means no usable rows, and bars cannot be scaled against it.
         If maxValue <= 0 Then
@@ -456,6 +461,7 @@ Public Class clsChart
         GC.Collect()
         Exit Sub
 L0:
+        If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         MsgBox("Error-Make_Chart" & vbCrLf & Err.Description, , "CLUES")
     End Sub
 

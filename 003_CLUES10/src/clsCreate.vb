@@ -760,6 +760,10 @@ Public Class clsCreate
             ' Flushing the insert cursor writes any rows still held in its buffer.
             pInsCursor.Flush()
             pCursor.Flush()
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pInsCursor)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            pInsCursor = Nothing
+            pCursor = Nothing
 
         Else
             Dim Response As DialogResult
@@ -794,6 +798,7 @@ Public Class clsCreate
         ' Upd_table reads the scenario name from TextBox2 again, so the text box may only be
         ' cleared after this call.
         Upd_table()
+        If g_abort = True Then Exit Sub
 
 
         'Tidy up comboBox
@@ -1256,6 +1261,7 @@ L0:
         ' shows the last sorted entry, not the row that failed.
         MsgBox(Str(HYDSEQ(iRow)))
         m_application.StatusBar.ProgressBar.Hide()
+        g_abort = True
 
     End Sub
 

@@ -286,9 +286,11 @@ Public Class clsEstuary
             FID = pFeature.OID
 
             pEnumNetEID = pNetwork2.GetEIDs(FCID, FID, esriElementType.esriETEdge)
+            pEnumNetEID.Reset()
+            m_lEID = pEnumNetEID.Next()
 
-            If pNetwork2.IsValidElement(FID, esriElementType.esriETEdge) Then
-                pNetwork2.QueryIDs(FID, esriElementType.esriETEdge, id1, id2, id3)
+            If pNetwork2.IsValidElement(m_lEID, esriElementType.esriETEdge) Then
+                pNetwork2.QueryIDs(m_lEID, esriElementType.esriETEdge, id1, id2, id3)
 
                 pFlagDisplay = New ESRI.ArcGIS.NetworkAnalysis.EdgeFlagDisplay
                 ' Create the edge flag

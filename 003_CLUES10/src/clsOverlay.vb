@@ -651,6 +651,7 @@ catch_err:
         Loop
 
         pInFBuffer = Nothing
+        pDummyFCursor.Flush()
         pDummyFCursor = Nothing
 
         ' Add any indexes from your source featureclass to output featureclass
@@ -1592,6 +1593,7 @@ on_error2:
 catch_err:
         'handle the error
         MsgBox("Unexpected error:" & vbCrLf & Err.Description, , "Convert_raster")
+        If FNUM > 0 Then FileClose(FNUM)
         m_application.StatusBar.ProgressBar.Hide()
         GC.Collect()
         g_abort = True
@@ -1732,9 +1734,8 @@ catch_err:
         Dim pFeatureClass As IFeatureClass
         Dim eObjectType As esriDatasetType
         eObjectType = esriDatasetType.esriDTFeatureClass
-        ' This stays in force to the end of the sub. A failing statement, including either
-        ' geoprocessing run, is skipped and catch_err is not reached. After this point g_abort is
-        ' set only by the field check.
+        ' This stays in force until the geoprocessing runs. A failing statement before then is
+        ' skipped and catch_err is not reached; until then g_abort is set only by the field check.
         On Error Resume Next
         pFeatureClass = pWS.OpenFeatureClass("updateX")
         Dim pDeleteTable As ITable
@@ -1797,6 +1798,8 @@ catch_err:
         End If
 
         ConvertShapefileToFeatureClass(lgFldr, pFullPath, "lcmask0")
+
+        On Error GoTo catch_err
 
         ' lcmask0 polygons replace agri_lcdb3 where they overlap; the rest of agri_lcdb3 is kept.
         pUpdate.in_features = pFullPath + "\" + wshd_name3

@@ -72,7 +72,7 @@ L0:
     ''' <summary>
     ''' Traces the current utility network with its flags and barriers, turns the result into the
     ''' map selection, then averages factors over that selection. g_abort is True on return only if
-    ''' Upd_SR failed.
+    ''' Upd_SR failed. When no trace can be made, the map selection is cleared instead.
     ''' </summary>
     Private Sub SetNet()
         Dim sMes As String = ""
@@ -131,9 +131,13 @@ L0:
         '************use traceflowsolver to find features
         pTraceFlowSolverGEN = UTIL_coreTraceSetup2() 'get the trace solver
 
-        ' With no solver there is nothing to trace, and the progress bar stays visible.
+        ' With no solver there is nothing to trace. The progress bar is hidden and the selection
+        ' cleared, so the dialog can still import from file or reset but updates no old reaches.
         If pTraceFlowSolverGEN Is Nothing Then
             MsgBox("No Network present")
+            m_application.StatusBar.ProgressBar.Hide()
+            pMap.ClearSelection()
+            g_abort = False
             Exit Sub
         End If
         pTraceTasks = m_pUtilityNetworkAnalysisExt
@@ -212,6 +216,9 @@ L0:
 
         Exit Sub
 L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
+        m_application.StatusBar.ProgressBar.Hide()
+        If Not pMap Is Nothing Then pMap.ClearSelection()
+        g_abort = False
     End Sub
 
     ''' <summary>
@@ -319,6 +326,9 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
         ' g_selected holds the count of every selected feature, junctions included.
         iNumSel = pMap.SelectionCount
         g_selected = iNumSel
+        ' g_abort is reset before the empty-selection check, so an empty trace still lets
+        ' GetStock_Info open the dialog for import from file or reset.
+        g_abort = False
         If iNumSel = 0 Then
             MsgBox("No reaches selected - import factors from file/reset stocking rates")
             Exit Sub
@@ -326,9 +336,6 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
 
         Dim pEnumFeatureSetup As ESRI.ArcGIS.Geodatabase.IEnumFeatureSetup
         pEnumFeatureSetup = iEnumFeature
-        ' g_abort is reset only once a selection exists. An empty selection returns before this
-        ' and leaves g_abort unchanged.
-        g_abort = False
 
         'set counters for adjusting overall factors
         Dim adairy, asheep, abeef, adeer As Double
@@ -347,7 +354,14 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
         ' can be read.
         pEnumFeatureSetup.AllFields = True
         pFeature = iEnumFeature.Next '******
-        ' Field indexes come from the first selected feature's class and are reused for every
+        Do While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTComplexEdge
+            pFeature = iEnumFeature.Next
+        Loop
+        If pFeature Is Nothing Then
+            iEnumFeature.Reset()
+            pFeature = iEnumFeature.Next
+        End If
+        ' Field indexes come from the first selected complex edge's class and are reused for every
         ' feature, so all counted features must share that field layout.
         pFeatureClass = pFeature.Class
         pFields = pFeatureClass.Fields
@@ -408,7 +422,7 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
                                     If DYf > 3 And DYf <= 7 Then
                                         k = 1
                                     Else
-                                        If DYf > 0 And DYf <= 3 Then
+                                        If DYf <= 3 Then
                                             k = 0
                                         End If
                                     End If
@@ -536,6 +550,7 @@ L0:
             FileClose(1)
             Dim sFile As String = g_importfile
             FileOpen(1, sFile, OpenMode.Input)
+            Try
 
             ' The first 21 comma-separated values, one header record's worth, are read and
             ' discarded.
@@ -611,7 +626,9 @@ L0:
                 ' Buffered updates are flushed once per file record.
                 pCursor.Flush()
             Loop
-            FileClose(1) ' Close file.
+            Finally
+                FileClose(1) ' Close file.
+            End Try
 
         Else
 
@@ -634,9 +651,16 @@ L0:
             iNumProc = 0
             pEnumFeatureSetup.AllFields = True
             pFeature = pEnumFeature.Next
+            Do While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTComplexEdge
+                pFeature = pEnumFeature.Next
+            Loop
+            If pFeature Is Nothing Then
+                pEnumFeature.Reset()
+                pFeature = pEnumFeature.Next
+            End If
             pFeatureClass = pFeature.Class
             pFields = pFeatureClass.Fields
-            ' As in Upd_SR, the field index comes from the first selected feature's class and is
+            ' As in Upd_SR, the field index comes from the first selected complex edge's class and is
             ' reused for the rest.
             Dim iReach As Int16 = pFields.FindField("NZREACH")
             With m_application.StatusBar.ProgressBar

@@ -286,6 +286,10 @@ Public Class frmDisp
                         ' pairing their values.
                         If zreach <> zreach2 Then
                             MsgBox("Rows not in sync, Ensure stream network selected and/or scenario overlaid")
+                            FileClose(2)
+                            pcursor = Nothing
+                            pcursor2 = Nothing
+                            GC.Collect()
                             Exit Sub
                         End If
 

@@ -106,9 +106,11 @@ Public Partial Class identifyDlg
                     scenfeature = scencursor.NextRow
 
 
-                    ' In the default scenario only the baseline values are listed, one row per
-                    ' measure.
-                    If g_sceneName = "default" Then
+                    If dfeature Is Nothing OrElse scenfeature Is Nothing Then
+                        MsgBox("No data for this reach")
+                        ' In the default scenario only the baseline values are listed, one row per
+                        ' measure.
+                    ElseIf g_sceneName = "default" Then
 
                         For i = 0 To dfeature.Fields.FieldCount - 1
                             If UCase(dfeature.Fields.Field(i).Name) = "NLOAD" Or _
@@ -154,6 +156,7 @@ Public Partial Class identifyDlg
                             End If
                         Next
                     End If
+                    ReleaseCursor(scencursor)
 
 
 
@@ -174,6 +177,7 @@ Public Partial Class identifyDlg
 
                     listView1.Refresh()
                 End If
+                ReleaseCursor(dCursor)
             End If
 
 
@@ -380,7 +384,7 @@ L0:
         Next
         ' The area goes through the three-decimal string and back to a Double, so 1523.45678 ha
         ' becomes 1523.457. All per-hectare figures divide by this value.
-        ha = ConvertWRTNull(farm_size)
+        If Not IsDBNull(farm_size) Then ha = ConvertWRTNull(farm_size)
 
 
 
@@ -421,6 +425,9 @@ L0:
                 Dim scenfeature As IRowBuffer
                 scenfeature = scencursor.NextRow
 
+                If dfeature Is Nothing OrElse scenfeature Is Nothing Then
+                    MsgBox("No data for this reach")
+                Else
                 ' In each array, index 0 holds the default (baseline) value and index 1 the
                 ' scenario value.
                 Dim ARRinc_output(2) As Double
@@ -580,6 +587,8 @@ L0:
 
 
                 End If
+                End If
+                ReleaseCursor(scencursor)
 
 
                 listView1.EndUpdate()
@@ -596,6 +605,7 @@ L0:
                 listView1.Refresh()
 
             End If
+            ReleaseCursor(dCursor)
         End If
 
     End Sub

@@ -24,6 +24,7 @@ Public Module webreadPrivate
         ' The file is opened for overwrite before the request is made, so an earlier copy is
         ' emptied even if the request then throws.
         Dim tw As TextWriter = New StreamWriter(filename)
+        Try
 
         Dim webAddress As String
         webAddress = "https://docs.example/display/HYPRO/Calibration+records"
@@ -33,6 +34,7 @@ Public Module webreadPrivate
 
         ' Get the response.
         Dim myHttpWebResponse As WebResponse = myHttpWebRequest.GetResponse()
+        Try
 
         ' Get the stream containing content returned by the server.
         Dim dataStream As Stream = myHttpWebResponse.GetResponseStream()
@@ -42,9 +44,15 @@ Public Module webreadPrivate
 
         ' Read the content.
         tw.WriteLine(reader.ReadToEnd())
+        Finally
+            ' Closing the response also closes its stream, which the reader reads from.
+            myHttpWebResponse.Close()
+        End Try
 
+        Finally
         ' Closing flushes the buffered text; until then the page content may not be on disk.
         tw.Close()
+        End Try
     End Sub
 
     ''' <summary>

@@ -588,6 +588,7 @@ L0:
 
             If pWorkspace2 Is Nothing Then
                 MsgBox("cannot find workspace", MsgBoxStyle.OkOnly, Nothing)
+                g_abort = True
                 Exit Sub
             End If
 
@@ -595,6 +596,7 @@ L0:
 
             If pTable Is Nothing Then
                 MsgBox("Scenario does not exist..create one", MsgBoxStyle.OkOnly, Nothing)
+                g_abort = True
                 Exit Sub
             End If
 

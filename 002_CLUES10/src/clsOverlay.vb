@@ -1379,6 +1379,7 @@ ErrorCondition:
         Exit Sub
 ErrorCondition:
         MsgBox("Unexpected error:" & vbCrLf & Err.Description, vbOKOnly, "Convert_raster")
+        If F1 > 0 Then FileClose(F1)
         m_application.StatusBar.ProgressBar.Hide()
         System.GC.Collect()
         g_abort = True

@@ -72,6 +72,7 @@ Public Class Addin_draw
         ' TrackNew waits until the polygon is finished; the same geometry is drawn and then
         ' stored.
         pGeom = pRubberPoly.TrackNew(pScreenDisplay, Nothing)
+        If pGeom Is Nothing OrElse pGeom.IsEmpty Then Exit Sub
 
         Dim pFillStyle As ISimpleFillSymbol
         Dim pColor As IRgbColor

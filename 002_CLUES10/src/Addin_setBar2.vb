@@ -149,9 +149,9 @@ Public Class Addin_setBar2
         pNetworkAnalysisExtFlag.FeatureClassID = iFCID
         pNetworkAnalysisExtFlag.FID = iFID
         pNetworkAnalysisExtFlag.SubID = iSubID
-        ' The symbol sits at the clicked point, while Percentage places the barrier at the nearest
-        ' spot along the edge.
-        pNetworkAnalysisExtFlag.Geometry = pPoint
+        ' The symbol sits at the snapped point on the edge, while Percentage places the barrier at
+        ' that spot along the edge.
+        pNetworkAnalysisExtFlag.Geometry = pSnapPoint
         pNetworkAnalysisExtFlag.Symbol = m_pBarriersymbol
         pNetworkAnalysisExtBarEdgeFlag.Percentage = dPercentAlong
         ' Barriers accumulate. Each click adds one more, and all of them remain until the

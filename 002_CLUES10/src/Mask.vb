@@ -44,7 +44,7 @@ Public Class Mask
         Dim strFolder As String
         strFolder = CurDir()
         Dim strFile As String
-        strFile = strFolder + "\" + strLayer
+        strFile = strFolder + "\" + strLayer + ".lyr"
         Dim pGXFile2 As IGxFile = New GxLayer
         Dim pLayer2 As IGeoFeatureLayer
         pGxL = pGXFile2

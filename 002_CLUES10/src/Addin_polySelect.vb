@@ -123,8 +123,8 @@ Public Class Addin_polySelect
         pPointToEID.SourceMap = pMap
 
         With pPointToEID
-            ' From here on any error jumps to ErrorHandler, which clears the map selection, hides the
-            ' layer last held in pFeatureLayer2 and reports the error.
+            ' From here on any error jumps to ErrorHandler, which clears the map selection, restores
+            ' the layers changed below and reports the error.
             On Error GoTo ErrorHandler
             ' The extension's snap tolerance is passed through Pixels2MapUnits with the active
             ' view before it is used as the junction search distance.
@@ -147,6 +147,7 @@ Public Class Addin_polySelect
             ' TrackNew waits until the user finishes the polygon and returns it in map
             ' coordinates.
             pGeom = pRubberPoly.TrackNew(pScreenDisplay, Nothing)
+            If pGeom Is Nothing OrElse pGeom.IsEmpty Then Exit Sub
 
             Dim junctionFlagEx As IJunctionFlagDisplay
             pColor.Red = 0
@@ -242,6 +243,8 @@ Public Class Addin_polySelect
 
                 pFeature = pFeatureCursor1.NextFeature
             Loop
+            ReleaseCursor(pFeatureCursor1)
+            pFeatureCursor1 = Nothing
             pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
 
             Dim m_pTrace As ITraceFlowSolverGEN
@@ -250,6 +253,7 @@ Public Class Addin_polySelect
             m_pTrace = UTIL_coreTraceSetup2()
             If m_pTrace Is Nothing Then
                 MsgBox("No Network present")
+                RestoreLayers(pMap, CatchLyr)
                 Exit Sub
             End If
             Dim pTT As ITraceTasks
@@ -350,7 +354,10 @@ Public Class Addin_polySelect
 ErrorHandler:
             pMap.ClearSelection()
 
-            pFeatureLayer2.Visible = False
+            ReleaseCursor(pFeatureCursor1)
+            If Not pFeatureLayer2 Is Nothing Then
+                RestoreLayers(pMap, CatchLyr)
+            End If
             MsgBox("Error in Select_Polyfeat" + ControlChars.CrLf & Err.Description, MsgBoxStyle.OkOnly, "CLUES")
             pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
 
@@ -358,6 +365,17 @@ ErrorHandler:
         End With
 
 
+    End Sub
+
+    Private Sub RestoreLayers(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByVal pTerminalLayer As ESRI.ArcGIS.Carto.ILayer)
+        Dim pLayer As IFeatureLayer
+        If Not pTerminalLayer Is Nothing Then
+            pTerminalLayer.Visible = False
+        End If
+        pLayer = pMap.Layer(GetLayerByNumber(pMap, "nzcoast"))
+        pLayer.Selectable = True
+        pLayer = pMap.Layer(GetLayerByNumber(pMap, "catchment"))
+        pLayer.Selectable = True
     End Sub
 
 

@@ -23,12 +23,20 @@ Public Module webreadPrivate
         ' any earlier WEBURL.csv.
         filename = Environment.CurrentDirectory + "\" + "WEBURL.csv"
         sw = New IO.StreamWriter(filename)
-        myWebRequest = WebRequest.Create(My.Settings.CalibrationUrl)
-        myWebResponse = myWebRequest.GetResponse
-        sr = New IO.StreamReader(myWebResponse.GetResponseStream)
-        ' The whole page is written as one unparsed string, with a trailing line break.
-        LineRead = sr.ReadToEnd
-        sw.WriteLine(LineRead)
-        sw.Close()
+        Try
+            myWebRequest = WebRequest.Create(My.Settings.CalibrationUrl)
+            myWebResponse = myWebRequest.GetResponse
+            Try
+                sr = New IO.StreamReader(myWebResponse.GetResponseStream)
+                ' The whole page is written as one unparsed string, with a trailing line break.
+                LineRead = sr.ReadToEnd
+                sw.WriteLine(LineRead)
+            Finally
+                ' Closing the response also closes its stream, which the reader reads from.
+                myWebResponse.Close()
+            End Try
+        Finally
+            sw.Close()
+        End Try
     End Sub
 End Module

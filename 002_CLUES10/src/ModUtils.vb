@@ -114,6 +114,7 @@ L0:
             End If
         End If
 
+        Try
         Dim pActiveView As IActiveView = My.ArcMap.Document.ActiveView
         Dim pExport As IExport
 
@@ -161,11 +162,13 @@ L0:
         ' Cleanup the output file
         pExport.Cleanup()
 
+        Finally
         'Reset the font smoothing setting
         If bSmoothing = True Then
             EnableFontSmoothing()
             bSmoothing = False
         End If
+        End Try
     End Sub
 
 
@@ -1240,7 +1243,7 @@ L0:
         pFeature.Value(EMR_fieldLU) = FID_value + 1
 
         pFeature.Value(LU_fieldLU) = g_landUse
-        pFeature.Value(g_tempField) = 100.0
+        If g_tempField > 0 Then pFeature.Value(g_tempField) = 100.0
         pFeature.Store()
 
     End Sub
@@ -2259,6 +2262,7 @@ L0:
         Dim strEdgeLayerName As String = "HydroEdge"
         Dim Layerint As Short
         Layerint = GetLayerByNumber(pMap, strEdgeLayerName)
+        If UCase(pMap.Layer(Layerint).Name) <> UCase(strEdgeLayerName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim HydroEdgeLayer As IFeatureLayer = pMap.Layer(Layerint)
         Dim pPolyClass As IFeatureClass = HydroEdgeLayer.FeatureClass
         ' This is a one-to-many in-memory relationship from HydroEdge to the new table, with both
@@ -2360,6 +2364,8 @@ L0:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Source Table N")
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
+        FileClose(1)
+        If Not pfeaturelayer1 Is Nothing Then pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
     End Sub '''''''''''''''end creating source table Nitrogen
 
@@ -2742,6 +2748,7 @@ L0:
         Dim strEdgeLayerName As String = "HydroEdge"
         Dim Layerint As Short
         Layerint = GetLayerByNumber(pMap, strEdgeLayerName)
+        If UCase(pMap.Layer(Layerint).Name) <> UCase(strEdgeLayerName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim HydroEdgeLayer As IFeatureLayer = pMap.Layer(Layerint)
         Dim pPolyClass As IFeatureClass = HydroEdgeLayer.FeatureClass
         pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pPolyClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
@@ -2828,6 +2835,8 @@ L0:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Source TableP")
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
+        FileClose(1)
+        If Not pfeaturelayer1 Is Nothing Then pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
     End Sub
 
@@ -3132,6 +3141,7 @@ L0:
         Dim strEdgeLayerName As String = "HydroEdge"
         Dim Layerint As Short
         Layerint = GetLayerByNumber(pMap, strEdgeLayerName)
+        If UCase(pMap.Layer(Layerint).Name) <> UCase(strEdgeLayerName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim HydroEdgeLayer As IFeatureLayer = pMap.Layer(Layerint)
         Dim pPolyClass As IFeatureClass = HydroEdgeLayer.FeatureClass
         pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pPolyClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
@@ -3223,6 +3233,8 @@ L0:
         MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Creating Source Table Sed")
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
+        FileClose(1)
+        If Not pfeaturelayer1 Is Nothing Then pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
     End Sub
 

@@ -109,7 +109,7 @@ Module modGlobals
     ''' Declare marshals String as ANSI by default, matching the A entry point. The directory set
     ''' here affects later native library loads by file name.
     ''' </summary>
-    Public Declare Function SetDllDirectoryA Lib "kernel32" (ByVal lpPathName As String) As Long
+    Public Declare Function SetDllDirectoryA Lib "kernel32" (ByVal lpPathName As String) As Integer
     ''' <summary>
     ''' The string length travels as its own integer argument beside the ANSI string.
     ''' </summary>

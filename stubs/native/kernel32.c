@@ -4,7 +4,7 @@
 
 /* Nonzero when path names a folder (or is null). Mono finds the libraries beside the assembly, so
    the folder changes no search. */
-long long SetDllDirectoryA(const char *path)
+int SetDllDirectoryA(const char *path)
 {
     struct stat st;
     return !path || (stat(path, &st) == 0 && S_ISDIR(st.st_mode));

@@ -179,6 +179,9 @@ L0:
         Exit Sub
 L0:
         MsgBox("Unexpected error:" & vbCrLf & Err.Description, 0, "SetNet")
+        m_application.StatusBar.ProgressBar.Hide()
+        If Not pMap Is Nothing Then pMap.ClearSelection()
+        g_abort = False
         Exit Sub
 
     End Sub
@@ -354,8 +357,7 @@ L0:
                 'watershed in general is flats - <3% at start of network: [ARS]
                 If regcode > 35 Then
                     ' Bands: >35 gives 6, (25,35] gives 5, (20,25] gives 4, (15,20] gives 3,
-                    ' (7,15] gives 2, (3,7] gives 1, (0,3] gives 0. A value of 0 or less leaves
-                    ' rcode as it was for the previous reach, or 0 on the first.
+                    ' (7,15] gives 2, (3,7] gives 1, 3 or less gives 0.
                     rcode = 6
                 ElseIf regcode > 25 And regcode <= 35 Then
                     rcode = 5
@@ -367,7 +369,7 @@ L0:
                     rcode = 2
                 ElseIf regcode > 3 And regcode <= 7 Then
                     rcode = 1
-                ElseIf regcode > 0 And regcode <= 3 Then
+                ElseIf regcode <= 3 Then
                     rcode = 0
                 End If
 
@@ -488,6 +490,7 @@ L0:
 
             iname = g_importfile
             FileOpen(1, iname, OpenMode.Input)
+            Try
             ' Input reads one comma-separated field per call. 0 To 20 skips 21 header fields, the
             ' same count as one data record.
             For i = 0 To 20
@@ -566,7 +569,9 @@ L0:
                 ' later record fails.
                 pCursor.Flush()
             End While
-            FileClose(1)
+            Finally
+                FileClose(1)
+            End Try
 
         Else 'from layer
             pFeatSelection = pMap.FeatureSelection
@@ -588,8 +593,8 @@ L0:
 
             pEnumFeatSetup.AllFields = True
             pFeature = pFeatSelection.Next
-            ' NZREACH index is taken from the first selected feature's class and reused for every
-            ' edge.
+            ' NZREACH index is taken from the first selected feature's class and looked up again
+            ' for each edge in the loop.
             windex = pFeature.Class.Fields.FindField("NZREACH")
 
             Dim pStepProgressor As IStepProgressor
@@ -612,6 +617,7 @@ L0:
                     pc = Int((rec / selCount) * 100)
                     If pc Mod 5 = 0 Then m_application.StatusBar.ProgressBar.Position = pc
 
+                    windex = pFeature.Class.Fields.FindField("NZREACH")
                     reachno = pFeature.Value(windex)
 
                     pQfilter = New QueryFilter

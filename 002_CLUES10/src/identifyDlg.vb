@@ -453,6 +453,10 @@ ErrHandler:
         pCursor = pSTab.Search(pQF, False)
         pSRow = pCursor.NextRow
         System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        If pRow Is Nothing OrElse pSRow Is Nothing Then
+            Me.listView1.EndUpdate()
+            Exit Sub
+        End If
 
         ' In VB.NET the trailing As Double types every array in the list. Each array holds indices
         ' 0 to 2: index 0 is the default value and index 1 the scenario value.

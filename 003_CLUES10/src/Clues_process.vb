@@ -1210,6 +1210,8 @@ L2:
         Loop
 
         pCursor.Flush()
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+        pCursor = Nothing
         cdtFact = New MemoryRelationshipClassFactoryClass
 
         oGxFile = New GxLayerClass
@@ -1283,6 +1285,7 @@ L2:
         Exit Sub
 L0:
         MsgBox("Unexpected error:" & vbCrLf & Err.Description, MsgBoxStyle.OkOnly, "CLUES update5")
+        If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
         m_application.StatusBar.ProgressBar.Hide()
         FileClose(1)
         GC.Collect()

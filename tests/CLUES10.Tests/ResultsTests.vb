@@ -30,6 +30,9 @@ Public Class ResultsTests
                         Assert.Equal("1005", items(".Nzreach"))
                         Assert.Equal(Format(Column("default", "NLOAD")(1005), "0.000"), items("N load(t/y).default"))
                         Assert.Equal(Format(Column("j7", "NLOAD")(1005), "0.000"), items("N load(t/y).j7"))
+                        ' Just inside 1007, 1005 also meets the search box; the catchment holding the click is listed.
+                        ClickWith(Ids.Addin_identify, 1500, 4495)
+                        Assert.Equal("1007", dialog.Controls.OfType(Of ListView)().Single().Items(0).SubItems(1).Text)
                         dialog.Close()
                     End Sub, expectMessages:=True)
     End Sub
@@ -67,6 +70,7 @@ Public Class ResultsTests
                         menu.Close()
                         Dim renderer = DirectCast(DirectCast(Layer("catchment"), IGeoFeatureLayer).Renderer, ChartRendererClass)
                         Assert.Equal({"default.NLOAD", "j16.NLOAD"}, renderer.Fields)
+                        Assert.Equal({"N load(t/y)", "N load(t/y)"}, {renderer.FieldAlias(0), renderer.FieldAlias(1)})
                         Dim highest = Column("default", "NLOAD").Values.Concat(Column("j16", "NLOAD").Values).Max()
                         Assert.Equal(highest, DirectCast(renderer.ChartSymbol, IChartSymbol).MaxValue)
                     End Sub, expectMessages:=True)

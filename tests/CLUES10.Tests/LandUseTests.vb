@@ -24,6 +24,9 @@ Public Class LandUseTests
                         Dim menu = OpenMenu()
                         menu.btnErase.PerformClick()
                         Draw(menu, "SBHILL", 200, 7000, 1000, 8000)
+                        ' A polygon finished before its third point comes back empty and is not stored.
+                        RubberPolygonClass.Next = New PolygonClass()
+                        ClickWith(Ids.Addin_draw, 1500, 7500)
                         menu.Close()
                         Dim lcmask = Layer("lcmask").FeatureClass
                         Assert.Equal(1, lcmask.FeatureCount(Nothing))

@@ -48,6 +48,10 @@ Public Class TraceTests
                         program.Host.Press(Ids.Addin_clrBar)
                         Assert.Empty(program.Host.NetworkAnalysis.EdgeBarriers)
                         Assert.Equal(All, Selected())
+                        ' A click beside the reach snaps to it, and the barrier's marker sits on the reach.
+                        ClickWith(Ids.Addin_setBar2, 2830, 5500)
+                        Dim marker = DirectCast(program.Host.NetworkAnalysis.EdgeBarriers.Single(), ESRI.ArcGIS.NetworkAnalysis.IFlagDisplay).Geometry
+                        Assert.Equal(0.0, DirectCast(marker, IProximityOperator).ReturnDistance(Layer("HydroEdge").FeatureClass.Search(New QueryFilter With {.WhereClause = "NZREACH = 1005"}, False).NextFeature().Shape), 6)
                     End Sub)
     End Sub
 

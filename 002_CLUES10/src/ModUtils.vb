@@ -250,17 +250,14 @@ L0:
 
         'Configure edge/junction barriers
         Dim pNetExtBarriers As INetworkAnalysisExtBarriers = m_pUtilityNetworkAnalysisExt
-        Dim pEdgeBarriers As INetElementBarriers = New NetElementBarriers
         Dim pJunctionBarriers As INetElementBarriers = New NetElementBarriers
-        pNetExtBarriers.CreateElementBarriers(pEdgeBarriers, pJunctionBarriers)
+        Dim pEdgeBarriers As INetElementBarriers = New NetElementBarriers
+        pNetExtBarriers.CreateElementBarriers(pJunctionBarriers, pEdgeBarriers)
         Dim pSelectSetBarriers As ISelectionSetBarriers = New SelectionSetBarriers
         pNetExtBarriers.CreateSelectionBarriers(pSelectSetBarriers)
 
-        ' The pairing is the same as in UTIL_CoreTraceSetup: the first out argument of
-        ' CreateElementBarriers goes to the junction slot and the second to the edge slot. Only
-        ' the variable names are crossed.
-        pNetSolver.ElementBarriers(esriElementType.esriETJunction) = pEdgeBarriers
-        pNetSolver.ElementBarriers(esriElementType.esriETEdge) = pJunctionBarriers
+        pNetSolver.ElementBarriers(esriElementType.esriETJunction) = pJunctionBarriers
+        pNetSolver.ElementBarriers(esriElementType.esriETEdge) = pEdgeBarriers
         pNetSolver.SelectionSetBarriers = pSelectSetBarriers
 
         'Disable feature classes that are not traversable (typically line feature classes)

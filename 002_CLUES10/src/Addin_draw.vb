@@ -62,10 +62,10 @@ Public Class Addin_draw
 
 
     Private Sub Graph_Feat()
-        Dim Featurelayerx As IMxDocument = m_application.Document
+        Dim pMxDoc As IMxDocument = m_application.Document
         Dim pScreenDisplay As IScreenDisplay
         Dim pGeom As IGeometry
-        pScreenDisplay = Featurelayerx.ActiveView.ScreenDisplay
+        pScreenDisplay = pMxDoc.ActiveView.ScreenDisplay
         Dim pRubberPoly As IRubberBand
         pRubberPoly = New RubberPolygon
 
@@ -101,7 +101,7 @@ Public Class Addin_draw
 
         CreateFeature(pFeatureClass, pGeom)
 
-        Featurelayerx.ActiveView.Refresh()
+        pMxDoc.ActiveView.Refresh()
         ' The flag is set only after CreateFeature returns without an error.
         g_scCreate = True
         WaitCurs()

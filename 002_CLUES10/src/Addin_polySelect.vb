@@ -179,16 +179,16 @@ Public Class Addin_polySelect
             pFeatureLayer2 = pMap.Layer(layer)
             pFeatureLayer2.Selectable = False
 
-            Dim CatchLyr As ILayer
+            Dim pTerminalLayer As ILayer
             Dim pFeaturelayer As IFeatureLayer
             Dim FeaturelayerName As String = "terminal"
 
             layer = GetLayerByNumber(pMap, FeaturelayerName)
-            CatchLyr = pMap.Layer(layer)
+            pTerminalLayer = pMap.Layer(layer)
             ' The terminal layer is shown only while the selection is built and is hidden again
             ' once the trace selection exists.
-            CatchLyr.Visible = True
-            pFeaturelayer = CatchLyr
+            pTerminalLayer.Visible = True
+            pFeaturelayer = pTerminalLayer
             Dim pgeofeaturelayer As IGeoFeatureLayer = pFeaturelayer
             pMxDocument.FocusMap.SelectByShape(pGeom, Nothing, False)
             Dim pFeatureClass As IFeatureClass = pgeofeaturelayer.FeatureClass
@@ -253,7 +253,7 @@ Public Class Addin_polySelect
             m_pTrace = UTIL_coreTraceSetup2()
             If m_pTrace Is Nothing Then
                 MsgBox("No Network present")
-                RestoreLayers(pMap, CatchLyr)
+                RestoreLayers(pMap, pTerminalLayer)
                 Exit Sub
             End If
             Dim pTT As ITraceTasks
@@ -313,7 +313,7 @@ Public Class Addin_polySelect
             Dim r As Boolean = pNetAnalysisExtResults.ResultsAsSelection
             pNetAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 
-            CatchLyr.Visible = False
+            pTerminalLayer.Visible = False
 
 
             ' Restores selectability taken away before SelectByShape.
@@ -356,7 +356,7 @@ ErrorHandler:
 
             ReleaseCursor(pFeatureCursor1)
             If Not pFeatureLayer2 Is Nothing Then
-                RestoreLayers(pMap, CatchLyr)
+                RestoreLayers(pMap, pTerminalLayer)
             End If
             MsgBox("Error in Select_Polyfeat" + ControlChars.CrLf & Err.Description, MsgBoxStyle.OkOnly, "CLUES")
             pActiveView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)

@@ -227,25 +227,25 @@ Public Class clsChart
         pRenderFields = pChartRenderer
         pRenderFields.AddField(concatStr, vbNullString)
         'set field alias
-        Dim alias_Renamed As String = ""
+        Dim sFldAlias As String = ""
         ' The field names are compared in upper case, so a difference in case alone still finds
         ' the joined field. The last match wins.
         For j = 0 To pCatchGeoLayer.DisplayFeatureClass.Fields.FieldCount - 1
             If UCase(pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).Name) = UCase(concatStr) Then
-                alias_Renamed = pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).AliasName
+                sFldAlias = pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).AliasName
             End If
         Next j
         ' Alias index 0 is the first field added, which is the default value. Index 1 is the
         ' scenario value.
-        pRenderFields.FieldAlias(0) = alias_Renamed
+        pRenderFields.FieldAlias(0) = sFldAlias
         pRenderFields.AddField(secondField, vbNullString)
 
         For j = 0 To pCatchGeoLayer.DisplayFeatureClass.Fields.FieldCount - 1
             If UCase(pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).Name) = UCase(secondField) Then
-                alias_Renamed = pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).AliasName
+                sFldAlias = pCatchGeoLayer.DisplayFeatureClass.Fields.Field(j).AliasName
             End If
         Next j
-        pRenderFields.FieldAlias(1) = alias_Renamed
+        pRenderFields.FieldAlias(1) = sFldAlias
 
         '=============largest value
         Dim pQueryFilter As IQueryFilter

@@ -1259,7 +1259,7 @@ L0:
         Next
     End Sub
 
-    Public Function OpenShapeFile(ByRef dir_Renamed As String, ByRef name As String) As IFeatureClass
+    Public Function OpenShapeFile(ByRef sDir As String, ByRef name As String) As IFeatureClass
 
         'open a shapefile in the workspace
         On Error GoTo L0
@@ -1271,13 +1271,13 @@ L0:
 
         ' Returns Nothing when the folder is not a shapefile workspace. Errors show a message and
         ' also return Nothing.
-        If Not pWorkspaceFactory.IsWorkspace(dir_Renamed) Then
+        If Not pWorkspaceFactory.IsWorkspace(sDir) Then
             Exit Function
         End If
 
         Dim pPropertySet As IPropertySet
         pPropertySet = New PropertySet
-        pPropertySet.SetProperty("DATABASE", dir_Renamed)
+        pPropertySet.SetProperty("DATABASE", sDir)
 
         Dim pWorkspace As IWorkspace
         pWorkspace = pWorkspaceFactory.Open(pPropertySet, 0)

@@ -1224,7 +1224,7 @@ errHandler1:
     ''' Returns Nothing when the folder is not a shapefile workspace. It also returns Nothing, after
     ''' a message, when opening fails.
     ''' </summary>
-    Public Function OpenShapeFile(ByRef dir_Renamed As String, ByRef name As String) As IFeatureClass
+    Public Function OpenShapeFile(ByRef sDir As String, ByRef name As String) As IFeatureClass
         'Opens a shapefile in the directory dir with the name name.
         On Error GoTo ErrHandler
         Dim pFeatureClass As IFeatureClass = Nothing
@@ -1232,10 +1232,10 @@ errHandler1:
         Dim pWorkspaceFactory As IWorkspaceFactory
 
         pWorkspaceFactory = New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory
-        If pWorkspaceFactory.IsWorkspace(dir_Renamed) Then
+        If pWorkspaceFactory.IsWorkspace(sDir) Then
             Dim pPropertySet As IPropertySet
             pPropertySet = New PropertySet()
-            pPropertySet.SetProperty("DATABASE", dir_Renamed)
+            pPropertySet.SetProperty("DATABASE", sDir)
 
             Dim pFeatureWorkspace As IFeatureWorkspace
             pFeatureWorkspace = pWorkspaceFactory.Open(pPropertySet, 0)

@@ -34,7 +34,7 @@ Public Class Clues_Process
     ''' Each string is passed with its length as a separate argument, because the native routines
     ''' take explicit lengths. A path and its length must always change together.
     ''' </summary>
-    Public Declare Sub CluesMod Lib "CluesMod.dll" (ByVal inFile As String, ByVal inFile_len As Integer, ByVal outfile1 As String, ByVal outFile1_len As Integer, ByVal outfile2 As String, ByVal outFile2_len As Integer, ByVal outfile3 As String, ByVal outfile3Length As Integer, ByVal outfile4 As String, ByVal outFile3_len As Integer)
+    Public Declare Sub CluesMod Lib "CluesMod.dll" (ByVal inFile As String, ByVal inFile_len As Integer, ByVal outfile1 As String, ByVal outFile1_len As Integer, ByVal outfile2 As String, ByVal outFile2_len As Integer, ByVal outfile3 As String, ByVal outFile3_len As Integer, ByVal outfile4 As String, ByVal outFile4_len As Integer)
     Public Declare Sub mySortS Lib "mySortS.dll" (ByVal inFile As String, ByVal inFile_len As Integer, ByVal outFile As String, ByVal outFile_len As Integer, ByRef Nvar As Integer)
     Public Declare Sub rSparrowN Lib "rSparrowN.dll" (ByVal inFile As String, ByVal inFile_len As Integer, ByVal paramFile As String, ByVal paramFile_len As Integer, ByVal outFile As String, ByVal outFile_len As Integer, ByRef nsource As Integer, ByRef ndeliver As Integer)
     Public Declare Sub rSparrowE Lib "rSparrowE.dll" (ByVal inFile As String, ByVal inFile_len As Integer, ByVal paramFile As String, ByVal paramFile_len As Integer, ByVal outFile As String, ByVal outFile_len As Integer, ByRef nsource As Integer, ByRef ndeliver As Integer)

@@ -34,7 +34,7 @@ Public Class Clues_Process
     ''' </summary>
     Public Declare Sub CluesMod Lib "CluesMod.dll" (ByVal inFile As String, ByVal inFile_len As Integer, _
         ByVal outfile1 As String, ByVal outFile1_len As Integer, ByVal outfile2 As String, ByVal outFile2_len As Integer, _
-        ByVal outfile3 As String, ByVal outfile3Len As Integer, ByVal outfile4 As String, ByVal outFile3_len As Integer)
+        ByVal outfile3 As String, ByVal outFile3_len As Integer, ByVal outfile4 As String, ByVal outFile4_len As Integer)
 
     Public Declare Sub mySortS Lib "mySortS.dll" (ByVal inFile As String, ByVal inFile_len As Integer, _
     ByVal outFile As String, ByVal outFile_len As Integer, ByRef Nvar As Integer)

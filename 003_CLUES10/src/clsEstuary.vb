@@ -71,7 +71,7 @@ Public Class clsEstuary
         Dim pField As Integer
         Dim reachlayer As IFeatureLayer
         Dim layerindex As Integer
-        Dim nzreachfield As String
+        Dim layerName As String
 
         Dim pFilter As IQueryFilter
         Dim pSelectionSet As ISelectionSet
@@ -150,28 +150,28 @@ Public Class clsEstuary
         reachlayer = New ESRI.ArcGIS.Carto.FeatureLayer
         pFLayer.Visible = False
 
-        nzreachfield = "nzcoast"
+        layerName = "nzcoast"
         ' Coast, catchment and estuary layers are made unselectable before the trace, so the
         ' network result selection lands only on HydroEdge. Calc_NutrientC then reads that
         ' selection through pMap.FeatureSelection.
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         reachlayer.Selectable = False
 
-        nzreachfield = "catchment"
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerName = "catchment"
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         reachlayer.Selectable = False
 
-        nzreachfield = "estuaries"
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerName = "estuaries"
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         reachlayer.Selectable = False
         reachlayer.Visible = False
 
         'set to HydroEdge layer selecting attributes
-        nzreachfield = "HydroEdge"
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerName = "HydroEdge"
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         reachlayer.Selectable = True
 
@@ -370,20 +370,20 @@ Public Class clsEstuary
         bResults = pNetworkAnalysisExtResults.ResultsAsSelection
         pNetworkAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 
-        nzreachfield = "HydroEdge"
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerName = "HydroEdge"
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         reachlayer.Visible = True
 
-        nzreachfield = "nzcoast"
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerName = "nzcoast"
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         ' Selectability is restored only after CreateSelection, so these layers stay out of the
         ' trace result.
         reachlayer.Selectable = True
 
-        nzreachfield = "estuary"
-        layerindex = GetLayerByNumber(pMap, nzreachfield)
+        layerName = "estuary"
+        layerindex = GetLayerByNumber(pMap, layerName)
         reachlayer = pMap.Layer(layerindex)
         reachlayer.Selectable = True
         reachlayer.Visible = True

@@ -280,14 +280,14 @@ Public Class Addin_polySelect
 
 
             pNetAnalysisExt = m_pUtilityNetworkAnalysisExt
-            ' A missing result is replaced by an empty set of the right type (1 is junction, 2 is
-            ' edge), so CreateSelection always gets both arguments.
+            ' A missing result is replaced by an empty set of the right type, so CreateSelection
+            ' always gets both arguments.
             If pEnumNetEIDMain Is Nothing Then
                 Dim pEnumNetEIDBuilder As IEnumNetEIDBuilder
 
                 pEnumNetEIDBuilder = New EnumNetEIDArrayClass
                 pEnumNetEIDBuilder.Network = pNetAnalysisExt.CurrentNetwork.Network
-                pEnumNetEIDBuilder.ElementType = 1
+                pEnumNetEIDBuilder.ElementType = esriElementType.esriETJunction
                 m_pResultJunctions = pEnumNetEIDBuilder
             Else
                 m_pResultJunctions = pEnumNetEIDMain
@@ -297,7 +297,7 @@ Public Class Addin_polySelect
 
                 pEnumNetEIDBuilder = New EnumNetEIDArrayClass
                 pEnumNetEIDBuilder.Network = pNetAnalysisExt.CurrentNetwork.Network
-                pEnumNetEIDBuilder.ElementType = 2
+                pEnumNetEIDBuilder.ElementType = esriElementType.esriETEdge
                 m_pResultEdges = pEnumNetEIDBuilder
             Else
                 m_pResultEdges = pEnumNetEdges

@@ -97,7 +97,7 @@ Public Class Plot
         pFeatureClass = pFeatureLayer.FeatureClass
 
         'join the layer
-        pRelClass = pMemRelFact.Open("cat_join", CType(pFeatureClass, IObjectClass), "NZREACH", CType(ptable, IObjectClass), "NZREACH", _
+        pRelClass = pMemRelFact.Open("cat_join", pFeatureClass, "NZREACH", CType(ptable, IObjectClass), "NZREACH", _
             "forward", "backward", esriRelCardinality.esriRelCardinalityOneToOne)
 
         pDispRC = CType(pFeatureLayer, IDisplayRelationshipClass)
@@ -114,7 +114,7 @@ Public Class Plot
         pFeatureClass = stream.FeatureClass
 
         'join the layer
-        pRelClass = pMemRelFact.Open("stream_join", CType(pFeatureClass, IObjectClass), "NZREACH", CType(ptable, IObjectClass), "NZREACH", _
+        pRelClass = pMemRelFact.Open("stream_join", pFeatureClass, "NZREACH", CType(ptable, IObjectClass), "NZREACH", _
             "forward", "backward", esriRelCardinality.esriRelCardinalityOneToOne)
 
         pDispRC = CType(stream, IDisplayRelationshipClass)
@@ -336,7 +336,7 @@ errorhandler:
             pLegendInfo.LegendGroup(i).Visible = False
         Next i
 
-        CType(pFeatureLayer, ILayer).Visible = False
+        pFeatureLayer.Visible = False
 
         'plot the new layer
         strLayer2 = layer2

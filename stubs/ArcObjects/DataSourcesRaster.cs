@@ -22,7 +22,7 @@ namespace ESRI.ArcGIS.DataSourcesRaster
         IRasterDataset OpenRasterDataset(string Name);
     }
 
-    /// <summary>The raster calls of the first commit's unused rasterising code are late-bound, as in its original build.</summary>
+    /// <summary>The raster calls of clsOverlay's unused rasterising code are late-bound.</summary>
     [ComImport, Guid("6E1A28EB-737A-4B6F-96A9-F8DEF9281D70"), TypeLibType(TypeLibTypeFlags.FDispatchable)] public interface IRasterDataset { }
     [ComImport, Guid("799266DA-CB9D-4055-8E14-3A7262CE4B70"), TypeLibType(TypeLibTypeFlags.FDispatchable)] public interface IRaster { }
     [ComImport, Guid("E837D3F9-7156-4737-9750-635EDDF55EC1"), TypeLibType(TypeLibTypeFlags.FDispatchable)] public interface IRasterProps { }

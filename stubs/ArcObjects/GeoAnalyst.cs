@@ -1,4 +1,4 @@
-// Stand-in for the ArcObjects GeoAnalyst library: only what the first commit's unused rasterising code names.
+// Stand-in for the ArcObjects GeoAnalyst library: only what clsOverlay's unused rasterising code names.
 using System.Runtime.InteropServices;
 
 namespace ESRI.ArcGIS.GeoAnalyst

@@ -1,7 +1,7 @@
 /* Stand-in for CluesMod.dll (model input preparation): splits Clues_modprep.txt into the four model input files. */
 #include "native.h"
 
-#define F1_COLS 92
+#define MODPREP_COLS 92
 
 /* Reads one row of Clues_modprep.txt (VB WriteLine: comma-separated, strings quoted) into v[1..92];
    strings read as 0. Returns 0 at the end of the file. */
@@ -11,7 +11,7 @@ static int read_row(FILE *f, double *v)
     char *p = line;
     int k = 0;
     if (!fgets(line, sizeof line, f)) return 0;
-    while (*p && *p != '\n' && *p != '\r' && k < F1_COLS) {
+    while (*p && *p != '\n' && *p != '\r' && k < MODPREP_COLS) {
         if (*p == '"') { p = strchr(p + 1, '"'); p = p ? p + 1 : line + strlen(line); v[++k] = 0; }
         else v[++k] = strtod(p, &p);
         while (*p && *p != ',' && *p != '\n') p++;
@@ -31,12 +31,12 @@ static void put(FILE *f, const double *r, int n)
     fputc('\n', f);
 }
 
-/* Column numbers below are those of the F1 row written by Clues_Process.save_sel2b (1-based). */
+/* Column numbers below are those of the Clues_modprep.txt row written by Clues_Process.save_sel2b (1-based). */
 void CluesMod(const char *in, int in_len, const char *o1, int o1_len, const char *o2, int o2_len,
               const char *o3, int o3_len, const char *o4, int o4_len)
 {
     char path[4096];
-    double v[F1_COLS + 1], n[N_COLS], p[P_COLS], e[E_COLS], s[S_COLS];
+    double v[MODPREP_COLS + 1], n[N_COLS], p[P_COLS], e[E_COLS], s[S_COLS];
     FILE *fi, *fn, *fp, *fe, *fs;
     np_path(path, in, in_len);
     if (!(fi = fopen(path, "r"))) { fprintf(stderr, "cannot open %s\n", path); return; }

@@ -286,7 +286,7 @@ Public Class clsOverlay
         m_application.StatusBar.ProgressBar.Show()
 
         Dim sbdairy, sbinten, sbhil, sbhig, sbdee, sbanim, sbmaize, sbonion, sbpotat, sbkiwi, sbappl, sbvit As String
-        Dim sbearthw, sbpfe, sbscrub, sbldeve, sbldevo, sbtussoc, sbungpast, sroviz, sroviz1, sbirr1 As String
+        Dim sbplantfor, sbnatfor, sbscrub, sburban, sbother, sbtussoc, sbungpast, srdairyx, srsheepx, sbirr1 As String
 
         sbdairy = "DAIRY"
         sbinten = "SBINTEN"
@@ -306,13 +306,13 @@ Public Class clsOverlay
 
         sbvit = "GRAPES"
 
-        sbearthw = "PLANT_FOR"
-        sbpfe = "NAT_FOR"
+        sbplantfor = "PLANT_FOR"
+        sbnatfor = "NAT_FOR"
 
         sbscrub = "SCRUB"
 
-        sbldeve = "URBAN"
-        sbldevo = "OTHER"
+        sburban = "URBAN"
+        sbother = "OTHER"
 
         sbtussoc = "TUSSOCK"
         sbungpast = "UNGR_PAST"
@@ -320,10 +320,10 @@ Public Class clsOverlay
 
         sbirr1 = "Irrig"
 
-        sroviz = "srDairyX" '//////////// sb x variables added
-        sroviz1 = "srSheepX"
-        Dim sbviz As String = "srBeefX"
-        Dim sroviz2 As String = "srDeerX"
+        srdairyx = "srDairyX" '//////////// sb x variables added
+        srsheepx = "srSheepX"
+        Dim srbeefx As String = "srBeefX"
+        Dim srdeerx As String = "srDeerX"
 
         ' The totals go into the scenario table g_currMod, opened from the workspace of the layer
         ' named by g_catlayer.
@@ -354,10 +354,10 @@ Public Class clsOverlay
         Dim tableRows As Integer = scentable_base.RowCount(pqueryfilter)
         Dim pSaveTopoCursor As ICursor = scentable_base.Update(pqueryfilter, False)
 
-        Dim fidindex, DaIndex, SBinteIndex, SBHillIndex, SBHighindex, SBDeerIndex, SBAnimalIndex, SBErthwor, SBnatforest As Integer
-        Dim SBMaizeIndex, SBionionsIndex, SBPotatoIndex, SBKiwifIndex, SBaplesIndex, SBVitiIndex, srDaiIndex As Integer
-        Dim SBScrubIndex, SBTurfIndex, SBUrbanIndex, SBothIndex, SBTussocIndex, SBIrrIndex As Integer
-        Dim SBViz1Index, SBDeer1Index, SBsheep1Index As Integer
+        Dim fidindex, DaIndex, SBinteIndex, SBHillIndex, SBHighindex, SBDeerIndex, SBAnimalIndex, SBPlantForIndex, SBnatforest As Integer
+        Dim SBMaizeIndex, SBionionsIndex, SBPotatoIndex, SBKiwifIndex, SBaplesIndex, SBVitiIndex, SBDeerXIndex As Integer
+        Dim SBScrubIndex, SBTussockIndex, SBUrbanIndex, SBothIndex, SBUngPastIndex, SBIrrIndex As Integer
+        Dim SBDairyXIndex, SBBeefXIndex, SBSheepXIndex As Integer
         Dim porlvar As Short
 
         fidindex = Int(pSaveTopoCursor.Fields.FindField("NZREACH"))
@@ -374,19 +374,19 @@ Public Class clsOverlay
         SBKiwifIndex = pSaveTopoCursor.Fields.FindField(sbkiwi)
         SBaplesIndex = pSaveTopoCursor.Fields.FindField(sbappl)
         SBVitiIndex = pSaveTopoCursor.Fields.FindField(sbvit)
-        SBErthwor = pSaveTopoCursor.Fields.FindField(sbearthw)
-        SBnatforest = pSaveTopoCursor.Fields.FindField(sbpfe)
+        SBPlantForIndex = pSaveTopoCursor.Fields.FindField(sbplantfor)
+        SBnatforest = pSaveTopoCursor.Fields.FindField(sbnatfor)
         SBScrubIndex = pSaveTopoCursor.Fields.FindField(sbscrub)
-        SBUrbanIndex = pSaveTopoCursor.Fields.FindField(sbldeve)
-        SBothIndex = pSaveTopoCursor.Fields.FindField(sbldevo)
-        SBTurfIndex = pSaveTopoCursor.Fields.FindField(sbtussoc)
-        SBTussocIndex = pSaveTopoCursor.Fields.FindField(sbungpast)
+        SBUrbanIndex = pSaveTopoCursor.Fields.FindField(sburban)
+        SBothIndex = pSaveTopoCursor.Fields.FindField(sbother)
+        SBTussockIndex = pSaveTopoCursor.Fields.FindField(sbtussoc)
+        SBUngPastIndex = pSaveTopoCursor.Fields.FindField(sbungpast)
 
         SBIrrIndex = pSaveTopoCursor.Fields.FindField(sbirr1)
-        SBViz1Index = pSaveTopoCursor.Fields.FindField(sroviz)
-        SBsheep1Index = pSaveTopoCursor.Fields.FindField(sroviz1)
-        SBDeer1Index = pSaveTopoCursor.Fields.FindField(sbviz)
-        srDaiIndex = pSaveTopoCursor.Fields.FindField(sroviz2)
+        SBDairyXIndex = pSaveTopoCursor.Fields.FindField(srdairyx)
+        SBSheepXIndex = pSaveTopoCursor.Fields.FindField(srsheepx)
+        SBBeefXIndex = pSaveTopoCursor.Fields.FindField(srbeefx)
+        SBDeerXIndex = pSaveTopoCursor.Fields.FindField(srdeerx)
 
         Dim i16 As Integer = 0
         Dim ScenFeature As IRow = pSaveTopoCursor.NextRow()
@@ -421,26 +421,22 @@ Public Class clsOverlay
                 ScenFeature.Value(SBaplesIndex) = scapple(row)
                 ScenFeature.Value(SBVitiIndex) = scgrape(row)
 
-                ScenFeature.Value(SBErthwor) = scplantfor(row)
+                ScenFeature.Value(SBPlantForIndex) = scplantfor(row)
                 ScenFeature.Value(SBnatforest) = scnatfor(row)
                 ScenFeature.Value(SBScrubIndex) = scscrub(row)
                 ScenFeature.Value(SBUrbanIndex) = scurban(row)
                 ScenFeature.Value(SBothIndex) = scother(row)
-                ' SBTurfIndex points at the TUSSOCK column and SBTussocIndex at UNGR_PAST. So the
-                ' tussock total goes to TUSSOCK and the ungrazed-pasture total to UNGR_PAST.
-                ScenFeature.Value(SBTurfIndex) = sctussock(row)
-                ScenFeature.Value(SBTussocIndex) = scungpast(row)
+                ScenFeature.Value(SBTussockIndex) = sctussock(row)
+                ScenFeature.Value(SBUngPastIndex) = scungpast(row)
 
                 ScenFeature.Value(SBIrrIndex) = srirrig(row)
 
 
-                ' SBViz1Index is srDairyX, SBsheep1Index is srSheepX, SBDeer1Index is srBeefX and
-                ' srDaiIndex is srDeerX.
-                ScenFeature.Value(SBViz1Index) = srdairy(row)
-                ScenFeature.Value(SBsheep1Index) = srsheep(row)
-                ScenFeature.Value(SBDeer1Index) = srbeef(row)
+                ScenFeature.Value(SBDairyXIndex) = srdairy(row)
+                ScenFeature.Value(SBSheepXIndex) = srsheep(row)
+                ScenFeature.Value(SBBeefXIndex) = srbeef(row)
 
-                ScenFeature.Value(srDaiIndex) = srdeer(row)
+                ScenFeature.Value(SBDeerXIndex) = srdeer(row)
 
             End If
             pSaveTopoCursor.UpdateRow(ScenFeature)

@@ -1148,7 +1148,7 @@ L0:
         Dim p_field As Short
         Dim kf_field As Short
         Dim A_field As Short
-        Dim g_field As Short
+        Dim grapes_field As Short
         Dim other_field As Short
 
         EMR_fieldLU = pFeatureClass.Fields.FindField("grid_code")
@@ -1172,64 +1172,64 @@ L0:
         p_field = pFeatureClass.Fields.FindField("POTATOES")
         kf_field = pFeatureClass.Fields.FindField("KIWIFRUIT")
         A_field = pFeatureClass.Fields.FindField("APPLES")
-        g_field = pFeatureClass.Fields.FindField("GRAPES")
+        grapes_field = pFeatureClass.Fields.FindField("GRAPES")
         other_field = pFeatureClass.Fields.FindField("other")
 
-        Dim g_tempField As Short
+        Dim lPercIndex As Short
 
         'changed in phase 2 because of recoding in 2009
         'replaced everything after plant_for
 
         If UCase(g_landUse) = "DAIRY" Then
-            g_tempField = SB_field
+            lPercIndex = SB_field
 
         ElseIf UCase(g_landUse) = "SBINTEN" Then
-            g_tempField = SBI_field
+            lPercIndex = SBI_field
 
         ElseIf UCase(g_landUse) = "SBHILL" Then
-            g_tempField = S_field
+            lPercIndex = S_field
 
         ElseIf UCase(g_landUse) = "SBHIGH" Then
-            g_tempField = MZ_field
+            lPercIndex = MZ_field
 
         ElseIf UCase(g_landUse) = "DEER" Then
-            g_tempField = D_field
+            lPercIndex = D_field
 
         ElseIf UCase(g_landUse) = "OTHER_ANIM" Then
-            g_tempField = OA_field
+            lPercIndex = OA_field
 
         ElseIf UCase(g_landUse) = "MAIZE" Then
-            g_tempField = M_field
+            lPercIndex = M_field
 
         ElseIf UCase(g_landUse) = "ONIONS" Then
-            g_tempField = O_field
+            lPercIndex = O_field
 
         ElseIf UCase(g_landUse) = "POTATOES" Then
-            g_tempField = p_field
+            lPercIndex = p_field
 
         ElseIf UCase(g_landUse) = "KIWIFRUIT" Then
-            g_tempField = kf_field
+            lPercIndex = kf_field
 
         ElseIf UCase(g_landUse) = "APPLES" Then
-            g_tempField = A_field
+            lPercIndex = A_field
 
         ElseIf UCase(g_landUse) = "GRAPES" Then
-            g_tempField = g_field
+            lPercIndex = grapes_field
 
         ElseIf UCase(g_landUse) = "PLANT_FOR" Then
-            g_tempField = LC_fieldP
+            lPercIndex = LC_fieldP
 
         ElseIf UCase(g_landUse) = "NAT_FOR" Then
-            g_tempField = LC_fieldN
+            lPercIndex = LC_fieldN
 
         ElseIf UCase(g_landUse) = "SCRUB" Then
-            g_tempField = ID_fieldN
+            lPercIndex = ID_fieldN
 
         ElseIf UCase(g_landUse) = "URBAN" Then
-            g_tempField = O_fieldLU
+            lPercIndex = O_fieldLU
 
         ElseIf UCase(g_landUse) = "OTHER" Then
-            g_tempField = other_field
+            lPercIndex = other_field
 
         End If
 
@@ -1240,7 +1240,7 @@ L0:
         pFeature.Value(EMR_fieldLU) = FID_value + 1
 
         pFeature.Value(LU_fieldLU) = g_landUse
-        If g_tempField > 0 Then pFeature.Value(g_tempField) = 100.0
+        If lPercIndex > 0 Then pFeature.Value(lPercIndex) = 100.0
         pFeature.Store()
 
     End Sub

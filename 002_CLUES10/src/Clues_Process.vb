@@ -1152,31 +1152,31 @@ L0:
         Dim reachno As Integer
 
         Dim Ncumload As Double
-        Dim Ncumytw As Double
-        Dim Ncumytafg As Double
+        Dim dNcYield As Double
+        Dim dNConc As Double
 
-        Dim flagin As Integer
-        Dim Psloss As Double
+        Dim strtReach As Integer
+        Dim dOvrPLoss As Double
 
         Dim Pcumload As Double
-        Dim Pcumytw As Double
-        Dim Pcumytafg As Double
-        Dim Pcumytbac As Double
-        Dim Pcumytbgg As Double
-        Dim Pcumytt As Double
-        Dim Pcumload1 As Double
-        Dim Pcuminc As Double
-        Dim Pcumyton As Double
-        Dim Pcumload2 As Double
-        Dim Pcumload3 As Double
-        Dim Ptag As Double
-        Dim Ptbg As Double
-        Dim Ptwg As Double
-        Dim Ptpgg As Double
-        Dim Ptotc As Double
-        Dim Pcc As Double
-        Dim TotConc As Double
-        Dim tempmearea As Double
+        Dim dOutput As Double
+        Dim dFWE As Double
+        Dim dCFS As Double
+        Dim dOfFte As Double
+        Dim dOthEnrgy As Double
+        Dim dDGHG As Double
+        Dim dRatesTx As Double
+        Dim dEnergy As Double
+        Dim dTransp As Double
+        Dim dProtein As Double
+        Dim dGDP As Double
+        Dim dFTE As Double
+        Dim dFossFuel As Double
+        Dim dTGHG As Double
+        Dim dOvrNLoss As Double
+        Dim dPcYield As Double
+        Dim dPConc As Double
+        Dim reachArea As Double
 
         Dim e1load As Double
         Dim e2load As Double
@@ -1257,13 +1257,13 @@ L0:
         While Not EOF(1)
             Input(1, reachno)
             Input(1, Ncumload)
-            Input(1, Ncumytw)
-            Input(1, Ncumytafg)
+            Input(1, dNcYield)
+            Input(1, dNConc)
             p = p + 1
             aReach(p) = reachno
             aNload(p) = Ncumload
-            aNcyield(p) = Ncumytw
-            aNconc(p) = Ncumytafg
+            aNcyield(p) = dNcYield
+            aNconc(p) = dNConc
         End While
         FileClose(1)
 
@@ -1279,59 +1279,59 @@ L0:
             Input(1, reachno)
 
             Input(1, Pcumload)
-            Input(1, Pcumytw)
-            Input(1, Pcumytafg)
+            Input(1, dOutput)
+            Input(1, dFWE)
 
-            Input(1, Pcumytbac)
-            Input(1, Ptag)
-            Input(1, Pcumytbgg)
+            Input(1, dCFS)
+            Input(1, dGDP)
+            Input(1, dOfFte)
 
-            Input(1, Ptbg)
-            Input(1, Ptwg)
-            Input(1, Pcumytt)
+            Input(1, dFTE)
+            Input(1, dFossFuel)
+            Input(1, dOthEnrgy)
 
-            Input(1, Pcumload1)
-            Input(1, Ptpgg)
-            Input(1, Pcumload2)
+            Input(1, dDGHG)
+            Input(1, dTGHG)
+            Input(1, dTransp)
 
-            Input(1, Pcuminc)
-            Input(1, Pcumyton)
-            Input(1, Pcumload3)
+            Input(1, dRatesTx)
+            Input(1, dEnergy)
+            Input(1, dProtein)
 
-            Input(1, Ptotc)
-            Input(1, Psloss)
-            Input(1, tempmearea)
-            Input(1, Pcc)
-            Input(1, TotConc)
-            Input(1, flagin)
+            Input(1, dOvrNLoss)
+            Input(1, dOvrPLoss)
+            Input(1, reachArea)
+            Input(1, dPcYield)
+            Input(1, dPConc)
+            Input(1, strtReach)
 
             ' P rows are stored by position and combined with aNload at the same position, so
             ' sparrowOutP.txt must list reaches in the same order as sparrowOut.txt.
             tempreach = tempreach + 1
             aPload(tempreach) = Pcumload
-            aOutput(tempreach) = Pcumytw
-            aFWE(tempreach) = Pcumytafg
-            aCFS(tempreach) = Pcumytbac
-            aGDP(tempreach) = Ptag
-            aOF_FTE(tempreach) = Pcumytbgg
-            aFTE(tempreach) = Ptbg
-            aFossFuel(tempreach) = Ptwg
-            aOthEnrgy(tempreach) = Pcumytt
-            aDGHG(tempreach) = Pcumload1
-            aTGHG(tempreach) = Ptpgg
-            aTransp(tempreach) = Pcumload2
-            aRatesTx(tempreach) = Pcuminc
-            aEnergy(tempreach) = Pcumyton
-            aProtein(tempreach) = Pcumload3
-            aOvrNLoss(tempreach) = Ptotc
-            aOvrPLoss(tempreach) = Psloss
+            aOutput(tempreach) = dOutput
+            aFWE(tempreach) = dFWE
+            aCFS(tempreach) = dCFS
+            aGDP(tempreach) = dGDP
+            aOF_FTE(tempreach) = dOfFte
+            aFTE(tempreach) = dFTE
+            aFossFuel(tempreach) = dFossFuel
+            aOthEnrgy(tempreach) = dOthEnrgy
+            aDGHG(tempreach) = dDGHG
+            aTGHG(tempreach) = dTGHG
+            aTransp(tempreach) = dTransp
+            aRatesTx(tempreach) = dRatesTx
+            aEnergy(tempreach) = dEnergy
+            aProtein(tempreach) = dProtein
+            aOvrNLoss(tempreach) = dOvrNLoss
+            aOvrPLoss(tempreach) = dOvrPLoss
             ' Example: load 5 over an area of 2,000,000 gives 5 * 1000 / 200 = 25. A zero area
             ' gives Infinity rather than an error, because this is Double division.
-            aPyield(tempreach) = Pcumload * 1000 / (tempmearea / 10000)
-            aNyield(tempreach) = aNload(tempreach) * 1000 / (tempmearea / 10000)
-            aPcyield(tempreach) = Pcc
-            aPconc(tempreach) = TotConc
-            aStrtReach(tempreach) = flagin
+            aPyield(tempreach) = Pcumload * 1000 / (reachArea / 10000)
+            aNyield(tempreach) = aNload(tempreach) * 1000 / (reachArea / 10000)
+            aPcyield(tempreach) = dPcYield
+            aPconc(tempreach) = dPConc
+            aStrtReach(tempreach) = strtReach
 
         End While
 

@@ -2227,26 +2227,26 @@ L0:
             pOutTable.AddIndex(pIndex1)
         End With
 
-        Dim pTableInsersBuf As ICursor 'inserts records to geodatabase table
+        Dim pInsertCursor As ICursor 'inserts records to geodatabase table
         ' This is a buffered insert cursor: rows reach the table only when the buffer fills or
         ' when Flush is called after the loop.
-        pTableInsersBuf = pOutTable.Insert(True)
+        pInsertCursor = pOutTable.Insert(True)
 
         m_application.StatusBar.ProgressBar.Position = 15
 
         'open source data for sparrow
-        Dim namet As String = String.Concat(Environment.CurrentDirectory, "\") & "sparrown.dat"
+        Dim datFile As String = String.Concat(Environment.CurrentDirectory, "\") & "sparrown.dat"
 
         ' The file is looked up in the process's current directory, not beside the geodatabase.
         ' File number 1 is fixed, so it must not already be open when this runs.
-        FileOpen(1, namet, OpenMode.Input)
+        FileOpen(1, datFile, OpenMode.Input)
         ' Processes the file one line at a time until the end
         ' of file is reached.
-        Dim UnionParida(0 To 47) As Double
+        Dim loadArea(0 To 47) As Double
         Dim row, c As Integer
         Dim j As Short
         Dim rowBuffer As IRowBuffer
-        Dim g_HydSeq As Long
+        Dim hydSeq As Long
 
         Dim pTableCursor As ICursor
 
@@ -2261,28 +2261,28 @@ L0:
         Layerint = GetLayerByNumber(pMap, strEdgeLayerName)
         If UCase(pMap.Layer(Layerint).Name) <> UCase(strEdgeLayerName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim HydroEdgeLayer As IFeatureLayer = pMap.Layer(Layerint)
-        Dim pPolyClass As IFeatureClass = HydroEdgeLayer.FeatureClass
+        Dim pEdgeClass As IFeatureClass = HydroEdgeLayer.FeatureClass
         ' This is a one-to-many in-memory relationship from HydroEdge to the new table, with both
         ' sides keyed on NZREACH.
-        pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pPolyClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
+        pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pEdgeClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
 
-        Dim pfeaturelayer1 As IDisplayRelationshipClass = HydroEdgeLayer
+        Dim pDispRelClass As IDisplayRelationshipClass = HydroEdgeLayer
         ' Passing Nothing first removes any join already on the HydroEdge layer, so the layer
         ' carries only this one.
-        pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
-        pfeaturelayer1.DisplayRelationshipClass(pMemoryRelClass, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(pMemoryRelClass, esriJoinType.esriLeftOuterJoin)
 
         Do While Not EOF(1) ' Check for end of file.
 
             rowBuffer = pOutTable.CreateRowBuffer
 
-            Input(1, g_HydSeq)
+            Input(1, hydSeq)
 
             ' Each record is a HYDSEQ followed by 48 numbers, given as load/area pairs. This count
             ' must be twice the number of triplets in the table, so adding or removing a land-use
             ' triplet means changing this bound as well.
             For c = 0 To 47
-                Input(1, UnionParida(c))
+                Input(1, loadArea(c))
             Next c
 
             Dim iteratorB As Integer
@@ -2295,15 +2295,15 @@ L0:
                 ' Fields 0 to 2 are OID, NZREACH and HYDSEQ. From index 3 the fields come in
                 ' triplets of load, area and yield, in the order they were added above. This table
                 ' has 75 fields, so j runs 3, 6, … 72: that is 24 triplets, which read the 48
-                ' values UnionParida(0..47), two per triplet.
+                ' values loadArea(0..47), two per triplet.
                 For j = 3 To rowBuffer.Fields.FieldCount - 3 Step 3
-                    .Value(j) = UnionParida(iteratorB)
-                    .Value(j + 1) = UnionParida(iteratorB + 1)
+                    .Value(j) = loadArea(iteratorB)
+                    .Value(j + 1) = loadArea(iteratorB + 1)
 
                     ' Yield is load divided by area: 120 kg/y over 40 ha gives 3 kg/ha/y. An area
                     ' of zero or less stores 0 instead of dividing.
-                    If UnionParida(iteratorB + 1) > 0 Then
-                        .Value(j + 2) = UnionParida(iteratorB) / UnionParida(iteratorB + 1)
+                    If loadArea(iteratorB + 1) > 0 Then
+                        .Value(j + 2) = loadArea(iteratorB) / loadArea(iteratorB + 1)
                     Else
                         .Value(j + 2) = 0
                     End If
@@ -2315,30 +2315,30 @@ L0:
                 pQueryFilter = New QueryFilter
                 ' Str puts a leading space before non-negative numbers, so HYDSEQ 1234 gives
                 ' "HYDSEQ =  1234", which the query accepts.
-                pQueryFilter.WhereClause = "HYDSEQ = " & Str(g_HydSeq)
-                pTableCursor = pPolyClass.Search(pQueryFilter, False)
+                pQueryFilter.WhereClause = "HYDSEQ = " & Str(hydSeq)
+                pTableCursor = pEdgeClass.Search(pQueryFilter, False)
                 ' Only the first HydroEdge feature with this HYDSEQ supplies NZREACH. When none
                 ' matches, NextRow returns Nothing and the member access ends the whole import in
                 ' the error handler.
-                Dim pt As Integer = pTableCursor.NextRow().Value(pTableCursor.FindField("NZREACH"))
+                Dim nzReach As Integer = pTableCursor.NextRow().Value(pTableCursor.FindField("NZREACH"))
                 fieldIdx = pOutTable.Fields.FindField("NZREACH")
-                .Value(fieldIdx) = pt
+                .Value(fieldIdx) = nzReach
 
                 'set the reach number
                 fieldIdx = pOutTable.Fields.FindField("HYDSEQ")
-                .Value(fieldIdx) = g_HydSeq
+                .Value(fieldIdx) = hydSeq
 
             End With
 
-            pTableInsersBuf.InsertRow(rowBuffer)
+            pInsertCursor.InsertRow(rowBuffer)
         Loop
 
         FileClose(1)
 
-        pTableInsersBuf.Flush()
+        pInsertCursor.Flush()
 
         'finished processing the output tables
-        pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
         Add_StdTable(pOutTable) ' add_table
 
         m_application.StatusBar.ProgressBar.Hide()
@@ -2350,8 +2350,8 @@ L0:
         rowBuffer = Nothing
         pQueryFilter = Nothing
         pTableCursor = Nothing
-        pTableInsersBuf = Nothing
-        pfeaturelayer1 = Nothing
+        pInsertCursor = Nothing
+        pDispRelClass = Nothing
         g_abort = False
         Exit Sub
 
@@ -2362,7 +2362,7 @@ L0:
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
         FileClose(1)
-        If Not pfeaturelayer1 Is Nothing Then pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        If Not pDispRelClass Is Nothing Then pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
     End Sub '''''''''''''''end creating source table Nitrogen
 
@@ -2716,23 +2716,23 @@ L0:
             pOutTable.AddIndex(pIndex1)
         End With
 
-        Dim pTableInsersBuf As ICursor 'inserts records to geodatabase table
-        pTableInsersBuf = pOutTable.Insert(True)
+        Dim pInsertCursor As ICursor 'inserts records to geodatabase table
+        pInsertCursor = pOutTable.Insert(True)
 
         m_application.StatusBar.ProgressBar.Position = 15
 
         'open source data for sparrow
-        Dim namet As String = String.Concat(Environment.CurrentDirectory, "\") & "sparrowP.dat"
+        Dim datFile As String = String.Concat(Environment.CurrentDirectory, "\") & "sparrowP.dat"
 
         ' The record form is the same as in sparrown.dat: a HYDSEQ followed by load/area pairs.
-        FileOpen(1, namet, OpenMode.Input)
+        FileOpen(1, datFile, OpenMode.Input)
         ' Processes the file one line at a time until the end
         ' of file is reached.
-        Dim UnionParida(0 To 47) As Double
+        Dim loadArea(0 To 47) As Double
         Dim row, c As Integer
         Dim j As Short
         Dim rowBuffer As IRowBuffer
-        Dim g_HydSeq As Long
+        Dim hydSeq As Long
 
         Dim pTableCursor As ICursor
 
@@ -2747,23 +2747,23 @@ L0:
         Layerint = GetLayerByNumber(pMap, strEdgeLayerName)
         If UCase(pMap.Layer(Layerint).Name) <> UCase(strEdgeLayerName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim HydroEdgeLayer As IFeatureLayer = pMap.Layer(Layerint)
-        Dim pPolyClass As IFeatureClass = HydroEdgeLayer.FeatureClass
-        pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pPolyClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
+        Dim pEdgeClass As IFeatureClass = HydroEdgeLayer.FeatureClass
+        pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pEdgeClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
 
-        Dim pfeaturelayer1 As IDisplayRelationshipClass = HydroEdgeLayer
-        pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
-        pfeaturelayer1.DisplayRelationshipClass(pMemoryRelClass, esriJoinType.esriLeftOuterJoin)
+        Dim pDispRelClass As IDisplayRelationshipClass = HydroEdgeLayer
+        pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(pMemoryRelClass, esriJoinType.esriLeftOuterJoin)
 
         Do While Not EOF(1) ' Check for end of file.
 
             rowBuffer = pOutTable.CreateRowBuffer
 
-            Input(1, g_HydSeq)
+            Input(1, hydSeq)
 
-            ' Each record holds 24 values, two for each of the 12 triplets. UnionParida keeps 48
+            ' Each record holds 24 values, two for each of the 12 triplets. loadArea keeps 48
             ' slots, but only 0..23 are filled here.
             For c = 0 To 23
-                Input(1, UnionParida(c))
+                Input(1, loadArea(c))
             Next c
 
             Dim iteratorB As Integer
@@ -2776,11 +2776,11 @@ L0:
                 ' This table has 39 fields: 12 triplets from index 3 to 36, which consume the 24
                 ' values read above.
                 For j = 3 To rowBuffer.Fields.FieldCount - 3 Step 3
-                    .Value(j) = UnionParida(iteratorB)
-                    .Value(j + 1) = UnionParida(iteratorB + 1)
+                    .Value(j) = loadArea(iteratorB)
+                    .Value(j + 1) = loadArea(iteratorB + 1)
 
-                    If UnionParida(iteratorB + 1) > 0 Then
-                        .Value(j + 2) = UnionParida(iteratorB) / UnionParida(iteratorB + 1)
+                    If loadArea(iteratorB + 1) > 0 Then
+                        .Value(j + 2) = loadArea(iteratorB) / loadArea(iteratorB + 1)
                     Else
                         .Value(j + 2) = 0
                     End If
@@ -2790,27 +2790,27 @@ L0:
 
                 'get the spatial row for the area value
                 pQueryFilter = New QueryFilter
-                pQueryFilter.WhereClause = "HYDSEQ = " & Str(g_HydSeq)
-                pTableCursor = pPolyClass.Search(pQueryFilter, False)
-                Dim pt As Integer = pTableCursor.NextRow().Value(pTableCursor.FindField("NZREACH"))
+                pQueryFilter.WhereClause = "HYDSEQ = " & Str(hydSeq)
+                pTableCursor = pEdgeClass.Search(pQueryFilter, False)
+                Dim nzReach As Integer = pTableCursor.NextRow().Value(pTableCursor.FindField("NZREACH"))
                 fieldIdx = pOutTable.Fields.FindField("NZREACH")
-                .Value(fieldIdx) = pt
+                .Value(fieldIdx) = nzReach
 
                 'set the reach number
                 fieldIdx = pOutTable.Fields.FindField("HYDSEQ")
-                .Value(fieldIdx) = g_HydSeq
+                .Value(fieldIdx) = hydSeq
 
             End With
 
-            pTableInsersBuf.InsertRow(rowBuffer)
+            pInsertCursor.InsertRow(rowBuffer)
         Loop
 
         FileClose(1)
 
-        pTableInsersBuf.Flush()
+        pInsertCursor.Flush()
 
         'finished with table inserts so disconnect from HydroEdge layer
-        pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
         Add_StdTable(pOutTable) ' add_table
 
@@ -2823,8 +2823,8 @@ L0:
         rowBuffer = Nothing
         pQueryFilter = Nothing
         pTableCursor = Nothing
-        pTableInsersBuf = Nothing
-        pfeaturelayer1 = Nothing
+        pInsertCursor = Nothing
+        pDispRelClass = Nothing
         g_abort = False
         Exit Sub
 
@@ -2833,7 +2833,7 @@ L0:
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
         FileClose(1)
-        If Not pfeaturelayer1 Is Nothing Then pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        If Not pDispRelClass Is Nothing Then pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
     End Sub
 
@@ -3110,22 +3110,22 @@ L0:
             pOutTable.AddIndex(pIndex1)
         End With
 
-        Dim pTableInsersBuf As ICursor 'inserts records to geodatabase table
+        Dim pInsertCursor As ICursor 'inserts records to geodatabase table
 
-        pTableInsersBuf = pOutTable.Insert(True)
+        pInsertCursor = pOutTable.Insert(True)
 
         m_application.StatusBar.ProgressBar.Position = 15
 
         'open source data for sparrow
-        Dim namet As String = String.Concat(Environment.CurrentDirectory, "\") & "sparrowS.dat"
+        Dim datFile As String = String.Concat(Environment.CurrentDirectory, "\") & "sparrowS.dat"
 
-        FileOpen(1, namet, OpenMode.Input)
+        FileOpen(1, datFile, OpenMode.Input)
 
-        Dim UnionParida(0 To 47) As Double
+        Dim loadArea(0 To 47) As Double
         Dim row, c As Integer
         Dim j As Short
         Dim rowBuffer As IRowBuffer
-        Dim g_HydSeq As Long
+        Dim hydSeq As Long
 
         Dim pTableCursor As ICursor
 
@@ -3140,22 +3140,22 @@ L0:
         Layerint = GetLayerByNumber(pMap, strEdgeLayerName)
         If UCase(pMap.Layer(Layerint).Name) <> UCase(strEdgeLayerName) Then Err.Raise(5, , "HydroEdge layer not found in the map")
         Dim HydroEdgeLayer As IFeatureLayer = pMap.Layer(Layerint)
-        Dim pPolyClass As IFeatureClass = HydroEdgeLayer.FeatureClass
-        pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pPolyClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
+        Dim pEdgeClass As IFeatureClass = HydroEdgeLayer.FeatureClass
+        pMemoryRelClass = pMemRelClassFact.Open("EDGE_join", pEdgeClass, "NZREACH", CType(pOutTable, IObjectClass), "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToMany)
 
-        Dim pfeaturelayer1 As IDisplayRelationshipClass = HydroEdgeLayer
-        pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
-        pfeaturelayer1.DisplayRelationshipClass(pMemoryRelClass, esriJoinType.esriLeftOuterJoin)
+        Dim pDispRelClass As IDisplayRelationshipClass = HydroEdgeLayer
+        pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(pMemoryRelClass, esriJoinType.esriLeftOuterJoin)
 
         Do While Not EOF(1) ' Check for end of file.
 
             rowBuffer = pOutTable.CreateRowBuffer
 
-            Input(1, g_HydSeq)
+            Input(1, hydSeq)
 
             ' Each record holds 16 values for the 8 triplets; slots 16..47 stay unused.
             For c = 0 To 15
-                Input(1, UnionParida(c))
+                Input(1, loadArea(c))
             Next c
 
             Dim iteratorB As Integer
@@ -3171,11 +3171,11 @@ L0:
                 ' This table has 27 fields: 8 triplets from index 3 to 24, which consume the 16
                 ' values read above.
                 For j = 3 To rowBuffer.Fields.FieldCount - 3 Step 3
-                    .Value(j) = UnionParida(iteratorB)
-                    .Value(j + 1) = UnionParida(iteratorB + 1)
+                    .Value(j) = loadArea(iteratorB)
+                    .Value(j + 1) = loadArea(iteratorB + 1)
 
-                    If UnionParida(iteratorB + 1) > 0 Then
-                        .Value(j + 2) = UnionParida(iteratorB) / UnionParida(iteratorB + 1)
+                    If loadArea(iteratorB + 1) > 0 Then
+                        .Value(j + 2) = loadArea(iteratorB) / loadArea(iteratorB + 1)
                     Else
                         .Value(j + 2) = 0
                     End If
@@ -3185,30 +3185,30 @@ L0:
 
                 'get the spatial row for the area value
                 pQueryFilter = New QueryFilter
-                pQueryFilter.WhereClause = "HYDSEQ = " & Str(g_HydSeq)
-                pTableCursor = pPolyClass.Search(pQueryFilter, False)
+                pQueryFilter.WhereClause = "HYDSEQ = " & Str(hydSeq)
+                pTableCursor = pEdgeClass.Search(pQueryFilter, False)
 
-                Dim pt As Integer = pTableCursor.NextRow().Value(pTableCursor.FindField("NZREACH"))
+                Dim nzReach As Integer = pTableCursor.NextRow().Value(pTableCursor.FindField("NZREACH"))
 
                 fieldIdx = pOutTable.Fields.FindField("NZREACH")
 
-                .Value(fieldIdx) = pt
+                .Value(fieldIdx) = nzReach
 
                 'set the reach number
                 fieldIdx = pOutTable.Fields.FindField("HYDSEQ")
-                .Value(fieldIdx) = g_HydSeq
+                .Value(fieldIdx) = hydSeq
 
             End With
 
-            pTableInsersBuf.InsertRow(rowBuffer)
+            pInsertCursor.InsertRow(rowBuffer)
         Loop
 
         FileClose(1)
 
-        pTableInsersBuf.Flush()
+        pInsertCursor.Flush()
 
         'finished with table inserts so disconnect from HydroEdge layer
-        pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
         Add_StdTable(pOutTable) ' add_table
 
@@ -3221,8 +3221,8 @@ L0:
         rowBuffer = Nothing
         pQueryFilter = Nothing
         pTableCursor = Nothing
-        pTableInsersBuf = Nothing
-        pfeaturelayer1 = Nothing
+        pInsertCursor = Nothing
+        pDispRelClass = Nothing
         g_abort = False
         Exit Sub
 
@@ -3231,7 +3231,7 @@ L0:
         m_application.StatusBar.ProgressBar.Hide()
         g_abort = True
         FileClose(1)
-        If Not pfeaturelayer1 Is Nothing Then pfeaturelayer1.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
+        If Not pDispRelClass Is Nothing Then pDispRelClass.DisplayRelationshipClass(Nothing, esriJoinType.esriLeftOuterJoin)
 
     End Sub
 

@@ -516,19 +516,19 @@ L0:
 
         'loop throuth them - for every reach in estuaryreachlist, then move inwards gathering data
         Dim f As IFeature
-        Dim inreach As Long
+        Dim strtReach As Long
         Dim processedmodules As Integer
         Dim LoadN As Double
         Dim LoadP As Double
-        Dim NextReach As Long
-        Dim inference As Double
+        Dim nzReach As Long
+        Dim dilutionFactor As Double
         Dim NO3conc As Double
         Dim NH4conc As Double
         Dim pNO3Load As Double
-        Dim pNH4Load As Double
+        Dim pLoadSum As Double
         Dim estuaryFLow As Double
-        Dim nCoastLoad As Double
-        Dim pCoastLoad As Double
+        Dim oceanNConc As Double
+        Dim oceanPConc As Double
         Dim estuaryID As Integer
         Dim per As Short
         processedmodules = 0
@@ -556,12 +556,12 @@ L0:
             ' Every selected edge needs a related scenario row. With the one-to-one join, the
             ' first related object is the only one.
             Dim row As IObject = relTable.GetObjectsRelatedToObject(f).Next()
-            NextReach = f.Value(f.Class.Fields.FindField("NZREACH"))
+            nzReach = f.Value(f.Class.Fields.FindField("NZREACH"))
 
 
             LoadN = row.Value(row.Table.FindField("NLOAD"))
             LoadP = row.Value(row.Table.Fields.FindField("PLOAD"))
-            inreach = row.Value(row.Table.Fields.FindField("STRTREACH"))
+            strtReach = row.Value(row.Table.Fields.FindField("STRTREACH"))
 
             'put progress bar message and update 
 
@@ -571,7 +571,7 @@ L0:
             End If
 
             pQFilt = New QueryFilterClass
-            pQFilt.WhereClause = "NZREACH = " & Str(NextReach)
+            pQFilt.WhereClause = "NZREACH = " & Str(nzReach)
             pEstReachCursor = pEstuarytable.Search(pQFilt, True)
             If pEstuarytable.RowCount(pQFilt) > 0 Then
                 Dim pSceneRow1 As IRow
@@ -581,22 +581,22 @@ L0:
                 estuaryID = pSceneRow1.Value(pEstReachCursor.FindField("EST__"))
                 NO3conc = pSceneRow1.Value(pEstReachCursor.FindField("NO3_R"))
                 NH4conc = pSceneRow1.Value(pEstReachCursor.FindField("NH4_R"))
-                nCoastLoad = pSceneRow1.Value(pEstReachCursor.FindField("OceanN_mea"))
-                pCoastLoad = pSceneRow1.Value(pEstReachCursor.FindField("OceanP_mea"))
+                oceanNConc = pSceneRow1.Value(pEstReachCursor.FindField("OceanN_mea"))
+                oceanPConc = pSceneRow1.Value(pEstReachCursor.FindField("OceanP_mea"))
                 Dim sal As Double
                 sal = pSceneRow1.Value(pEstReachCursor.FindField("OceanSalin"))
-                inference = pSceneRow1.Value(pEstReachCursor.FindField("Dilution_R"))
+                dilutionFactor = pSceneRow1.Value(pEstReachCursor.FindField("Dilution_R"))
 
                 Dim nextflow As Double
                 nextflow = pSceneRow1.Value(pEstReachCursor.FindField("inflow_l_s"))
 
                 'collecting the load and flowing down the sites 
                 'LoadN and loadP are the reach entering loads for fluxes and macroalgae loading
-                If inreach > 0 Then
+                If strtReach > 0 Then
 
                     ' NLoad is kg/y  , nno3conc is mg/m3 
                     pNO3Load = pNO3Load + (LoadN * NO3conc)
-                    pNH4Load = pNH4Load + LoadP
+                    pLoadSum = pLoadSum + LoadP
                     'the flow is L/sec
                     estuaryFLow = nextflow / 1000 ' convert to cumecs
 
@@ -623,7 +623,7 @@ NextOnew:
         Frac = CSng(g_frac)
         EstNum = estuaryID
         FortranInterop.CLUESestuary(EstNum, Qflw, Lo, Prism, Frac, Dilution, ExtraOut)
-        inference = Dilution
+        dilutionFactor = Dilution
 
         ' convert load to kg/s and divide by the estuary flow to return a concentration
         Dim botLN As Double
@@ -632,15 +632,15 @@ NextOnew:
         ' error.
         botLN = pNO3Load * 1000000000.0 / 31557600.0 / estuaryFLow
         Dim botLP As Double
-        botLP = pNH4Load * 1000000000.0 / 31557600.0 / estuaryFLow
+        botLP = pLoadSum * 1000000000.0 / 31557600.0 / estuaryFLow
 
         'all  Conc after removal of ocean
         Dim estuaryNconc As Double
         Dim estuaryPconc As Double
         ' Mixes river and ocean water by the dilution factor D. With botLN 500, ocean 20 and D 5,
         ' (500 + 20 × 4) / 5 = 116. A D of 1 returns the river value unchanged.
-        estuaryNconc = (botLN + (nCoastLoad * (inference - 1))) / inference ' conc gained by system
-        estuaryPconc = (botLP + (pCoastLoad * (inference - 1))) / inference 'conc g
+        estuaryNconc = (botLN + (oceanNConc * (dilutionFactor - 1))) / dilutionFactor ' conc gained by system
+        estuaryPconc = (botLP + (oceanPConc * (dilutionFactor - 1))) / dilutionFactor 'conc g
         '  the result should return  g/m3 or mg/l
         'estuaries
         Dim rstr As String

@@ -475,23 +475,23 @@ ErrorCondition:
             Exit Sub
         End If
         Dim Feature As IFeature
-        Dim pFeatureClass2 As IFeatureClass
+        Dim targetFClass As IFeatureClass
         Dim inFCursor As IFeatureCursor
-        Dim inFBuffer As IFeatureBuffer
+        Dim outFBuffer As IFeatureBuffer
         Dim outFCursor As IFeatureCursor
         Dim lFeat As Integer
         Dim topo As ITopologicalOperator2
 
 
-        Dim targetFClass As IFeatureClass = ModUtils.GetFeatureLayer("lcmask").FeatureClass
+        Dim sourceFClass As IFeatureClass = ModUtils.GetFeatureLayer("lcmask").FeatureClass
 
-        If targetFClass Is Nothing Then
+        If sourceFClass Is Nothing Then
             MsgBox("Error shape file not found.  Exiting.")
             g_abort = True
             Exit Sub
         End If
 
-        Dim count As Integer = targetFClass.FeatureCount(Nothing)
+        Dim count As Integer = sourceFClass.FeatureCount(Nothing)
 
         ' g_my_landuse is already False here, so only an empty lcmask stops the export.
         If Not (g_my_landuse) And count = 0 Then
@@ -500,18 +500,18 @@ ErrorCondition:
             Exit Sub
         End If
 
-        pFeatureClass2 = CreateNewShapefile(targetFClass)
+        targetFClass = CreateNewShapefile(sourceFClass)
 
-        If pFeatureClass2 Is Nothing Then
+        If targetFClass Is Nothing Then
             MsgBox("Error creating new Scenario Shapefile, check folder permissions.")
             g_abort = True
             Exit Sub
         End If
 
-        outFCursor = pFeatureClass2.Insert(True)
-        inFBuffer = pFeatureClass2.CreateFeatureBuffer
+        outFCursor = targetFClass.Insert(True)
+        outFBuffer = targetFClass.CreateFeatureBuffer
 
-        inFCursor = targetFClass.Search(Nothing, False)
+        inFCursor = sourceFClass.Search(Nothing, False)
         Feature = inFCursor.NextFeature
 
         While Not (Feature Is Nothing)
@@ -519,14 +519,14 @@ ErrorCondition:
             ' A null shape is replaced by an empty geometry of the output's type so Simplify has
             ' something to work on.
             If (Feature.Shape Is Nothing) Then
-                Feature.Shape = CreateNewGeometry(pFeatureClass2)
+                Feature.Shape = CreateNewGeometry(targetFClass)
             End If
 
             topo = Feature.Shape
             topo.IsKnownSimple = False
             topo.Simplify()
 
-            InsertFeature(outFCursor, inFBuffer, Feature, CType(topo, IGeometry))
+            InsertFeature(outFCursor, outFBuffer, Feature, CType(topo, IGeometry))
 
             ' lAfter counts features whose geometry is empty after simplifying.
             If (CType(topo, IGeometry).IsEmpty) Then
@@ -538,11 +538,11 @@ ErrorCondition:
 
 
         outFCursor.Flush()
-        inFBuffer = Nothing
+        outFBuffer = Nothing
         ReleaseCursor(outFCursor)
         outFCursor = Nothing
 
-        CreateIndexes(targetFClass, pFeatureClass2)
+        CreateIndexes(sourceFClass, targetFClass)
 
         m_application.StatusBar.Message(0) = "Scenario saved"
         System.GC.Collect()

@@ -891,10 +891,10 @@ Err_Handler:
             Dim pDisRelClass As ESRI.ArcGIS.Carto.IDisplayRelationshipClass
             Dim vCount As Integer
             Dim pQueryFilter As IQueryFilter
-            Dim iris_FCursor As ICursor
-            Dim irisfeat As IFeature
+            Dim pEdgeCursor As ICursor
+            Dim pEdgeFeature As IFeature
             Dim selectionSet As ISelectionSet
-            Dim len As Integer
+            Dim nReaches As Integer
             Dim rowIdx As Integer
             Dim pRow As IRow
 
@@ -913,72 +913,72 @@ Err_Handler:
             ' Reaches with NZREACH of 0 or less are left out of the lookup, so scenario rows
             ' carrying their HYDSEQ get no land use.
             pQueryFilter.WhereClause = "NZREACH > 0"
-            iris_FCursor = Nothing
+            pEdgeCursor = Nothing
             ' The selection set supplies the count for progress, and its Search with the same
             ' filter yields the reaches. Recycling is off.
             selectionSet = fclass.Select(pQueryFilter, ESRI.ArcGIS.Geodatabase.esriSelectionType.esriSelectionTypeIDSet, ESRI.ArcGIS.Geodatabase.esriSelectionOption.esriSelectionOptionNormal, Nothing)
-            selectionSet.Search(pQueryFilter, False, iris_FCursor)
+            selectionSet.Search(pQueryFilter, False, pEdgeCursor)
             ' vCount now holds the number of selected reaches. The FeatureCount value above is not
             ' used.
             vCount = selectionSet.Count
             'assign codes for catchment land use for col 9-22
-            len = 0
-            irisfeat = iris_FCursor.NextRow
-            While Not irisfeat Is Nothing
-                len += 1
-                ' len is incremented before this, so the last reach gives 100. Example: 1 of 1000
+            nReaches = 0
+            pEdgeFeature = pEdgeCursor.NextRow
+            While Not pEdgeFeature Is Nothing
+                nReaches += 1
+                ' nReaches is incremented before this, so the last reach gives 100. Example: 1 of 1000
                 ' gives Int(0.1) = 0.
-                retProgress = CShort(Int(len / vCount * 100))
+                retProgress = CShort(Int(nReaches / vCount * 100))
                 If retProgress Mod 5 = 0 Then
                     m_application.StatusBar.ProgressBar.Position = retProgress
                 End If
-                pyx(len) = len
+                pyx(nReaches) = nReaches
                 ' HYDSEQ, not NZREACH, is the key that ties a HydroEdge reach to a scenario row.
                 ' If the same HYDSEQ is on several reaches, the search below lands on one of them
                 ' and only that reach's values are copied.
-                pHYDSEQ(len) = irisfeat.Value(irisfeat.Fields.FindField("HYDSEQ"))
+                pHYDSEQ(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("HYDSEQ"))
                 ' If a field is missing from HydroEdge, FindField returns -1 and the read raises.
                 ' A null value raises when stored into a Double or Integer array. Either way
                 ' control goes to Err_Handler before any scenario row is updated.
-                pdairy(len) = irisfeat.Value(irisfeat.Fields.FindField("DAIRY"))
-                pintensiv(len) = irisfeat.Value(irisfeat.Fields.FindField("INTENSIV"))
-                phill(len) = irisfeat.Value(irisfeat.Fields.FindField("HILL"))
-                phigh(len) = irisfeat.Value(irisfeat.Fields.FindField("HIGH"))
-                pdeer(len) = irisfeat.Value(irisfeat.Fields.FindField("DEER"))
-                ppast_oth_a(len) = irisfeat.Value(irisfeat.Fields.FindField("PAST_OTH_A"))
-                pmaize(len) = irisfeat.Value(irisfeat.Fields.FindField("MAIZE"))
-                ponions(len) = irisfeat.Value(irisfeat.Fields.FindField("ONIONS"))
-                ppotatoes(len) = irisfeat.Value(irisfeat.Fields.FindField("POTATOES"))
-                pkiwifruit(len) = irisfeat.Value(irisfeat.Fields.FindField("KIWIFRUIT"))
-                papples(len) = irisfeat.Value(irisfeat.Fields.FindField("APPLES"))
-                pgrapes(len) = irisfeat.Value(irisfeat.Fields.FindField("GRAPES"))
-                plc_exotic(len) = irisfeat.Value(irisfeat.Fields.FindField("LC_EXOTIC"))
-                plc_native(len) = irisfeat.Value(irisfeat.Fields.FindField("LC_NATIVE"))
-                plc_scrub(len) = irisfeat.Value(irisfeat.Fields.FindField("LC_SCRUB"))
-                plc_urban(len) = irisfeat.Value(irisfeat.Fields.FindField("LC_URBAN"))
-                tussock_dairy = irisfeat.Value(irisfeat.Fields.FindField("TUSS_DAIRY"))
-                tussock_deer = irisfeat.Value(irisfeat.Fields.FindField("TUSS_DEER"))
-                tussock_int = irisfeat.Value(irisfeat.Fields.FindField("TUSS_INT"))
-                tussock_hill = irisfeat.Value(irisfeat.Fields.FindField("TUSS_HILL"))
-                tussock_high = irisfeat.Value(irisfeat.Fields.FindField("TUSS_HIGH"))
-                tussock_ungr = irisfeat.Value(irisfeat.Fields.FindField("TUSS_UNGR"))
-                tussock_oth_a = irisfeat.Value(irisfeat.Fields.FindField("TUSS_OTH_A"))
-                pungr_past(len) = irisfeat.Value(irisfeat.Fields.FindField("PAST_UNGR"))
-                Imp_loadN(len) = irisfeat.Value(irisfeat.Fields.FindField("Imp_loadN"))
-                Imp_loadP(len) = irisfeat.Value(irisfeat.Fields.FindField("Imp_loadP"))
-                Sumr_TNR(len) = irisfeat.Value(irisfeat.Fields.FindField("Sumr_TNR"))
-                Sumr_TPR(len) = irisfeat.Value(irisfeat.Fields.FindField("Sumr_TPR"))
+                pdairy(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("DAIRY"))
+                pintensiv(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("INTENSIV"))
+                phill(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("HILL"))
+                phigh(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("HIGH"))
+                pdeer(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("DEER"))
+                ppast_oth_a(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("PAST_OTH_A"))
+                pmaize(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("MAIZE"))
+                ponions(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("ONIONS"))
+                ppotatoes(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("POTATOES"))
+                pkiwifruit(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("KIWIFRUIT"))
+                papples(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("APPLES"))
+                pgrapes(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("GRAPES"))
+                plc_exotic(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("LC_EXOTIC"))
+                plc_native(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("LC_NATIVE"))
+                plc_scrub(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("LC_SCRUB"))
+                plc_urban(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("LC_URBAN"))
+                tussock_dairy = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_DAIRY"))
+                tussock_deer = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_DEER"))
+                tussock_int = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_INT"))
+                tussock_hill = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_HILL"))
+                tussock_high = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_HIGH"))
+                tussock_ungr = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_UNGR"))
+                tussock_oth_a = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("TUSS_OTH_A"))
+                pungr_past(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("PAST_UNGR"))
+                Imp_loadN(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("Imp_loadN"))
+                Imp_loadP(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("Imp_loadP"))
+                Sumr_TNR(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("Sumr_TNR"))
+                Sumr_TPR(nReaches) = pEdgeFeature.Value(pEdgeFeature.Fields.FindField("Sumr_TPR"))
                 ' TUSSOCK receives the sum of the seven tussock classes. The per-class values are
                 ' not kept.
-                py_tuss(len) = tussock_dairy + tussock_deer + tussock_int + tussock_hill + tussock_high + tussock_ungr + tussock_oth_a
-                irisfeat = iris_FCursor.NextRow
+                py_tuss(nReaches) = tussock_dairy + tussock_deer + tussock_int + tussock_hill + tussock_high + tussock_ungr + tussock_oth_a
+                pEdgeFeature = pEdgeCursor.NextRow
             End While
             'set up query
-            irisfeat = Nothing
+            pEdgeFeature = Nothing
             ' BinarySearch below needs pHYDSEQ sorted. Only pHYDSEQ and pyx are passed to the
             ' sort, so the land use arrays stay in read order. pyx is read back below as the
             ' read-order slot for a sorted position, so those two arrays must move together.
-            SortOIDsByVal(pHYDSEQ, pyx, len, True)
+            SortOIDsByVal(pHYDSEQ, pyx, nReaches, True)
 
             Dim pQueryFilter1 As IQueryFilter
             pQueryFilter1 = New QueryFilter
@@ -1114,7 +1114,7 @@ Err_Handler:
                 End If
                 ' A null HYDSEQ in the scenario table raises here.
                 Dim HYD_vl As Integer = pRow.Value(hydseq_idx)
-                stRow1 = BinarySearch(pHYDSEQ, HYD_vl, len)
+                stRow1 = BinarySearch(pHYDSEQ, HYD_vl, nReaches)
                 ' Slot 0 of every array is never filled because reading starts at 1. A slot of 0
                 ' therefore carries no reach data, and the row is skipped.
                 stRowsTotal = pyx(stRow1)
@@ -1190,7 +1190,7 @@ Err_Handler:
             MsgBox("Scenario table Created & Updated")
             m_application.StatusBar.ProgressBar.Hide()
             GC.Collect()
-            irisfeat = Nothing
+            pEdgeFeature = Nothing
             Exit Sub
 
 ' g_abort is set here, as in the missing-table path above, so Create_table stops after an update
@@ -1199,10 +1199,10 @@ Err_Handler:
             MsgBox(Err.Description, MsgBoxStyle.Critical, "Error Updating Table")
             g_abort = True
             ReleaseCursor(pUpdateCursor)
-            ' Shows pHYDSEQ(len). During the read loop this is the HYDSEQ of the reach being read,
+            ' Shows pHYDSEQ(nReaches). During the read loop this is the HYDSEQ of the reach being read,
             ' or 0 if reading HYDSEQ itself failed. After the sort it is whatever the sort left in
             ' the last slot.
-            MsgBox(Str(pHYDSEQ(len)))
+            MsgBox(Str(pHYDSEQ(nReaches)))
 
             m_application.StatusBar.ProgressBar.Hide()
 

@@ -77,7 +77,7 @@ Public Class Clues_Process
         Dim pResultEdges As IEnumNetEID
         Dim pResultJunctions As IEnumNetEID
         Dim pFlowElements As esriFlowElements
-        Dim found As Boolean
+        Dim bTraceEnds As Boolean
 
         Dim pDoc As IMxDocument
         Dim pMap As IMap
@@ -121,11 +121,11 @@ Public Class Clues_Process
 
         ' When the extension is set to trace ends, only the end elements are returned rather than
         ' every connected element.
-        found = pTraceTasks.TraceEnds
+        bTraceEnds = pTraceTasks.TraceEnds
 
         pFlowElements = pTraceTasks.TraceFlowElements
 
-        If found = True Then
+        If bTraceEnds = True Then
             pTraceFlowSolver.FindFlowEndElements(esriFlowMethod.esriFMConnected, pFlowElements, pResultJunctions, pResultEdges)
         Else
             pTraceFlowSolver.FindFlowElements(esriFlowMethod.esriFMConnected, pFlowElements, pResultJunctions, pResultEdges)
@@ -533,7 +533,7 @@ L0:
         Dim pRelObject As IObject
         Dim pWorkspace2 As IWorkspace2
         Dim pTable As ITable
-        Dim fieldname As String
+        Dim sceneTable As String
         Dim pFeatureClass As IFeatureClass
         Dim pFeatureLayerDisplay As IDisplayRelationshipClass
 
@@ -573,7 +573,7 @@ L0:
         ' opened from the workspace of the first edge layer in the network and joined to it
         ' one-to-one on NZREACH.
         If g_sceneName <> "default" Then
-            fieldname = g_sceneName
+            sceneTable = g_sceneName
             g_Iscene = 1
             pFeatureClass = Nothing
             pFeatLayer2 = Nothing
@@ -592,7 +592,7 @@ L0:
                 Exit Sub
             End If
 
-            pTable = CType(pWorkspace2, IFeatureWorkspace).OpenTable(fieldname)
+            pTable = CType(pWorkspace2, IFeatureWorkspace).OpenTable(sceneTable)
 
             If pTable Is Nothing Then
                 MsgBox("Scenario does not exist..create one", MsgBoxStyle.OkOnly, Nothing)
@@ -1229,7 +1229,7 @@ L0:
 
         Dim pFeatLayer As IFeatureLayer
 
-        Dim tablename As String
+        Dim layerName As String
 
         On Error GoTo L0
 
@@ -1374,9 +1374,9 @@ L0:
 
         '''Get the scene name and set g_Iscene to on
         Dim pLyr2 As ILayer = Nothing
-        Dim fieldname As String
-        fieldname = g_sceneName
-        tablename = "catchment"
+        Dim sceneTable As String
+        sceneTable = g_sceneName
+        layerName = "catchment"
         Dim pWorkspace2 As IWorkspace2
 
         Dim index As Integer
@@ -1389,7 +1389,7 @@ L0:
         '**************************************************************************************
 
         For index = 0 To pMap.LayerCount - 1
-            If pMap.Layer(index).Name = tablename Then
+            If pMap.Layer(index).Name = layerName Then
                 pLyr2 = pMap.Layer(index)
                 Exit For
             End If
@@ -1401,7 +1401,7 @@ L0:
             MsgBox("cannot find workspace", MsgBoxStyle.OkOnly, Nothing)
             Exit Sub
         End If
-        pTable = CType(pWorkspace2, IFeatureWorkspace).OpenTable(fieldname)
+        pTable = CType(pWorkspace2, IFeatureWorkspace).OpenTable(sceneTable)
 
         If pTable Is Nothing Then
             MsgBox("Scenario does not exist..create one", MsgBoxStyle.OkOnly, Nothing)
@@ -1593,15 +1593,15 @@ L0:
         pMemoryRelFact = New MemoryRelationshipClassFactory
         pGxFile = New GxLayer
 
-        tablename = "streams"
-        layerindex = GetLayerByNumber(pMap, tablename)
+        layerName = "streams"
+        layerindex = GetLayerByNumber(pMap, layerName)
         pFeatLayer1 = pMap.Layer(layerindex)
 
         pFeatureClass = pFeatLayer1.FeatureClass
         pRelClass = pMemoryRelFact.Open("stream_join", pFeatureClass, "NZREACH", pTable, "NZREACH", "forward", "backward", esriRelCardinality.esriRelCardinalityOneToOne)
 
         pFeatureLayerDisplay = pFeatLayer1
-        pFeatLayer = GetFeatureLayer(tablename)
+        pFeatLayer = GetFeatureLayer(layerName)
         Dim pLegendGroup2 As ILegendGroup = Nothing
         Dim pLegendInfo As ILegendInfo
 
@@ -1618,8 +1618,8 @@ L0:
         ' The streams layer is hidden so that the catchment polygons carry the result display.
         pFeatLayer.Visible = False
 
-        tablename = "catchment"
-        layerindex = GetLayerByNumber(pMap, tablename)
+        layerName = "catchment"
+        layerindex = GetLayerByNumber(pMap, layerName)
         Dim pGeoLayer As IGeoFeatureLayer
         pGeoLayer = pMap.Layer(layerindex)
         pFeatLayer1 = pMap.Layer(layerindex)

@@ -63,7 +63,7 @@ Public Class frmDisp
         On Error GoTo ErrorHandler
         Dim pMxDocument As IMxDocument
         Dim pMap As IMap
-        Dim Kount As Integer
+        Dim nzReach As Integer
         Dim Value, MperValue As Double
         Dim nprim As Integer
         Dim OutPutFile As String
@@ -186,11 +186,11 @@ Public Class frmDisp
         strModTime = ReplaceText(strModTime, ".", "")
         strModTime = LTrim(strModTime)
 
-        Dim sum(13), sumreference(13) As Double
+        Dim sum(13), sceneSum(13) As Double
 
         For m = 0 To 13
             sum(m) = 0
-            sumreference(m) = 0
+            sceneSum(m) = 0
         Next
 
         OutPutFile = "CLUES_" & strModTime & ".txt"
@@ -265,8 +265,8 @@ Public Class frmDisp
 
         pquery.WhereClause = "NLOAD >= 0 "
  
-        Dim yieldCursor As ICursor
-        yieldCursor = inTable.Search(pquery, True)
+        Dim sceneCursor As ICursor
+        sceneCursor = inTable.Search(pquery, True)
 
         Dim defRowBuf As IRowBuffer
         Dim RowBuf As IRowBuffer
@@ -284,7 +284,7 @@ Public Class frmDisp
         If (sub_num = 0) Then
             defRowBuf = defCursor.NextRow
             While Not defRowBuf Is Nothing
-                Kount = defRowBuf.Value(defInTable.FindField("NZREACH"))
+                nzReach = defRowBuf.Value(defInTable.FindField("NZREACH"))
                 ' The header is built once, from the selected columns, on the first row.
                 If (FirstRow = True) Then
                     tempstring = "def_" & col(0)
@@ -295,7 +295,7 @@ Public Class frmDisp
                     FirstRow = False
                 End If
                 tempstring = vbNullString
-                tempstring = Int(Kount)
+                tempstring = Int(nzReach)
                 For n = 0 To nprim
                     MperValue = defRowBuf.Value(defInTable.FindField((delr(n))))
                     tempstring = tempstring & "," & CStr(MperValue)
@@ -318,16 +318,16 @@ Public Class frmDisp
             ' The two cursors are walked in step, row by row, so they must return reaches in the
             ' same order.
             defRowBuf = defCursor.NextRow
-            RowBuf = yieldCursor.NextRow
+            RowBuf = sceneCursor.NextRow
             ' The loop ends when the scenario rows run out.
             While Not RowBuf Is Nothing
-                Kount = RowBuf.Value(inTable.FindField("NZREACH"))
+                nzReach = RowBuf.Value(inTable.FindField("NZREACH"))
                 ' Each pair is checked on NZREACH; the first mismatch stops the export.
-                If (defRowBuf Is Nothing) OrElse (Kount <> CDbl(defRowBuf.Value(defInTable.FindField("NZREACH")))) Then
+                If (defRowBuf Is Nothing) OrElse (nzReach <> CDbl(defRowBuf.Value(defInTable.FindField("NZREACH")))) Then
                     MsgBox("Rows not in sync, Ensure stream network selected and/or scenario overlaid")
                     FileClose(2)
                     defCursor = Nothing
-                    yieldCursor = Nothing
+                    sceneCursor = Nothing
                     GC.Collect()
                     Exit Sub
                 End If
@@ -342,7 +342,7 @@ Public Class frmDisp
                     FirstRow = False
                 End If
                 tempstring = vbNullString
-                tempstring = Int(Kount)
+                tempstring = Int(nzReach)
 
                 For n = 0 To nprim
                     MperValue = defRowBuf.Value(defInTable.FindField((delr(n))))
@@ -353,15 +353,15 @@ Public Class frmDisp
                         If delr(n) = "NCYIELD" Or delr(n) = "PCYIELD" Or delr(n) = "Sumr_TNR" Or delr(n) = "Sumr_TPR" Or delr(n) = "ECOLIYLD" Then
                             sum(n) = -1
                         End If
-                        sumreference(n) = sumreference(n) + Value
+                        sceneSum(n) = sceneSum(n) + Value
                         If delr(n) = "NCYIELD" Or delr(n) = "PCYIELD" Or delr(n) = "Sumr_TNR" Or delr(n) = "Sumr_TPR" Or delr(n) = "ECOLIYLD" Then
-                            sumreference(n) = -1
+                            sceneSum(n) = -1
                         End If
                     End If
                 Next
                 PrintLine(2, ".", ",", tempstring)
                 defRowBuf = defCursor.NextRow
-                RowBuf = yieldCursor.NextRow
+                RowBuf = sceneCursor.NextRow
             End While
 
         End If
@@ -374,7 +374,7 @@ Public Class frmDisp
                 If (sum(n) = -1) Then
                     tempstring = tempstring & ",.,."
                 Else
-                    tempstring = tempstring & "," & CStr(sum(n)) & "," & CStr(sumreference(n))
+                    tempstring = tempstring & "," & CStr(sum(n)) & "," & CStr(sceneSum(n))
                 End If
             Next
         Else

@@ -236,10 +236,10 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
         Dim pFeature As ESRI.ArcGIS.Geodatabase.IFeature
         Dim pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass
         Dim pFields As ESRI.ArcGIS.Geodatabase.IFields
-        Dim iHydSeq, iLU, iReachId As Integer
+        Dim iHydSeq, iNzReach, iReachId As Integer
         Dim k As Short
-        Dim DYf, fBeef, fDairy, fDeer, fSheep As Double
-        Dim SIf As Integer
+        Dim dRegCode, fBeef, fDairy, fDeer, fSheep As Double
+        Dim iSlope As Integer
 
         Dim pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = m_application.Document
         Dim pMap As ESRI.ArcGIS.Carto.IMap = pMxDoc.FocusMap
@@ -365,7 +365,7 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
         ' feature, so all counted features must share that field layout.
         pFeatureClass = pFeature.Class
         pFields = pFeatureClass.Fields
-        iLU = pFields.FindField("NZREACH")
+        iNzReach = pFields.FindField("NZREACH")
         Dim iord As Integer = pFields.FindField("HYDSEQ")
         Dim iRegCode As Integer = pFields.FindField("REGCODE")
         Dim ifdSlope As Integer = pFields.FindField("SLOPE")
@@ -397,32 +397,32 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
                     m_application.StatusBar.ProgressBar.Position = t
                 End If
 
-                iReachId = CInt(pFeature.Value(iLU))
+                iReachId = CInt(pFeature.Value(iNzReach))
                 iHydSeq = CInt(pFeature.Value(iord))
                 ' Bands have an inclusive upper bound. For example, 3 gives k = 0, 7 gives 1, 18
                 ' gives 3, and 35.5 gives 6.
-                DYf = CDbl(pFeature.Value(iRegCode))
-                SIf = CInt(pFeature.Value(ifdSlope))
+                dRegCode = CDbl(pFeature.Value(iRegCode))
+                iSlope = CInt(pFeature.Value(ifdSlope))
                 'correct factors need correct slope
-                If DYf > 35 Then
+                If dRegCode > 35 Then
                     k = 6
                 Else
-                    If DYf > 25 And DYf <= 35 Then
+                    If dRegCode > 25 And dRegCode <= 35 Then
                         k = 5
                     Else
-                        If DYf > 20 And DYf <= 25 Then
+                        If dRegCode > 20 And dRegCode <= 25 Then
                             k = 4
                         Else
-                            If DYf > 15 And DYf <= 20 Then
+                            If dRegCode > 15 And dRegCode <= 20 Then
                                 k = 3
                             Else
-                                If DYf > 7 And DYf <= 15 Then
+                                If dRegCode > 7 And dRegCode <= 15 Then
                                     k = 2
                                 Else
-                                    If DYf > 3 And DYf <= 7 Then
+                                    If dRegCode > 3 And dRegCode <= 7 Then
                                         k = 1
                                     Else
-                                        If DYf <= 3 Then
+                                        If dRegCode <= 3 Then
                                             k = 0
                                         End If
                                     End If
@@ -433,11 +433,11 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
                 End If
                 ' A SLOPE value outside 1 to 15 is treated as 11, which falls to the second table
                 ' set.
-                If SIf < 1 Or SIf > 15 Then SIf = 11
+                If iSlope < 1 Or iSlope > 15 Then iSlope = 11
 
                 '*** Only left hand 8 classes (modified soils)
 
-                Select Case SIf
+                Select Case iSlope
                     ' For these classes the first set applies. For example, k = 3 gives fDairy
                     ' 0.56, fBeef 0, fSheep 4.74 and fDeer 1.3.
                     Case 1, 3, 4, 5, 6, 7, 9, 12, 14
@@ -560,11 +560,11 @@ L0:
 
             iNumProc = 0
             Do Until EOF(1)
-                Dim icrop As Integer
+                Dim iReachId As Integer
                 ' Each record holds 21 values: the reach id, then TN, TP, EC and Sd for each of D,
                 ' I, H, Hi and De in that order. A short final record makes Input fail past the
                 ' end of the file.
-                Input(1, icrop)
+                Input(1, iReachId)
                 Input(1, pcTND)
                 Input(1, pcTPD)
                 Input(1, pcECD)
@@ -591,7 +591,7 @@ L0:
                 pQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                 ' Every table row with this NZREACH gets the same values. Reaches missing from the
                 ' file are left unchanged.
-                pQueryFilter.WhereClause = "NZREACH = " & icrop
+                pQueryFilter.WhereClause = "NZREACH = " & iReachId
 
                 pCursor = pTable.Update(pQueryFilter, False)
                 pRow = pCursor.NextRow

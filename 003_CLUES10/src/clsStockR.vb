@@ -504,9 +504,9 @@ L0:
         Dim pcECD, pcECH, pcECI, pcECHi, pcECDe As Single
         Dim pcSdD, pcSdH, pcSdI, pcSdHi, pcSdDe As Single
 
-        Dim m_pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = m_application.Document
-        Dim m_pMap As ESRI.ArcGIS.Carto.IMap = m_pMxDoc.FocusMap
-        Dim m_pActiveView As ESRI.ArcGIS.Carto.IActiveView = m_pMap
+        Dim pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = m_application.Document
+        Dim pMap As ESRI.ArcGIS.Carto.IMap = pMxDoc.FocusMap
+        Dim pActiveView As ESRI.ArcGIS.Carto.IActiveView = pMap
         Dim pLayer As ESRI.ArcGIS.Carto.ILayer
 
         pLayer = Nothing
@@ -521,9 +521,9 @@ L0:
         Dim LayerName As String = "catchment"
         ' Only the first layer named exactly "catchment" is used, and the scenario table is opened
         ' from that layer's workspace path.
-        For i = 0 To m_pMap.LayerCount - 1
-            If m_pMap.Layer(i).Name = LayerName Then
-                pLayer = m_pMap.Layer(i)
+        For i = 0 To pMap.LayerCount - 1
+            If pMap.Layer(i).Name = LayerName Then
+                pLayer = pMap.Layer(i)
                 Exit For
             End If
         Next i
@@ -636,8 +636,8 @@ L0:
             Dim pEnumFeatureSetup As ESRI.ArcGIS.Geodatabase.IEnumFeatureSetup
             ' This uses the selection left by SetNet, so it writes to the same reaches that were
             ' averaged.
-            pEnumFeature = m_pMap.FeatureSelection
-            Dim iNumSelection As Integer = m_pMap.SelectionCount
+            pEnumFeature = pMap.FeatureSelection
+            Dim iNumSelection As Integer = pMap.SelectionCount
 
             g_selected = iNumSelection
             If iNumSelection = 0 Then
@@ -753,9 +753,9 @@ L0:
     Private Sub Update_All()
         'reset all factors to 1.00
         m_application = My.ArcMap.Application
-        Dim m_pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = m_application.Document
-        Dim m_pMap As ESRI.ArcGIS.Carto.IMap = m_pMxDoc.FocusMap
-        Dim m_pActiveView As ESRI.ArcGIS.Carto.IActiveView = m_pMap
+        Dim pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = m_application.Document
+        Dim pMap As ESRI.ArcGIS.Carto.IMap = pMxDoc.FocusMap
+        Dim pActiveView As ESRI.ArcGIS.Carto.IActiveView = pMap
         Dim pLayer As ESRI.ArcGIS.Carto.ILayer
 
         pLayer = Nothing
@@ -773,9 +773,9 @@ L0:
         Dim currMod As String = g_currMod
         Dim LayerName As String = "catchment"
         Dim iLayer As Integer
-        For iLayer = 0 To m_pMap.LayerCount - 1
-            If m_pMap.Layer(iLayer).Name = LayerName Then
-                pLayer = m_pMap.Layer(iLayer)
+        For iLayer = 0 To pMap.LayerCount - 1
+            If pMap.Layer(iLayer).Name = LayerName Then
+                pLayer = pMap.Layer(iLayer)
                 Exit For
             End If
         Next iLayer

@@ -234,8 +234,6 @@ ErrorHandler:
         ' Set the trace results as selection
         pNetworkAnalysisExtResults.ResultsAsSelection = True
 
-        Dim CreateSelection1 As Boolean = pNetworkAnalysisExtResults.ResultsAsSelection
-
         ' Create the selection
         pNetworkAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 

@@ -310,7 +310,6 @@ Public Class Addin_polySelect
             pNetAnalysisExtResults.ClearResults()
             pNetAnalysisExtResults.ResultsAsSelection = True
 
-            Dim r As Boolean = pNetAnalysisExtResults.ResultsAsSelection
             pNetAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 
             pTerminalLayer.Visible = False

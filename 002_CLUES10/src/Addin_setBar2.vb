@@ -210,8 +210,6 @@ Public Class Addin_setBar2
         ' Set the trace results as selection
         pNetworkAnalysisExtResults.ResultsAsSelection = True
 
-        Dim CreateSelection As Boolean = pNetworkAnalysisExtResults.ResultsAsSelection
-
         ' The previous results are cleared above, so the selection shows only this trace.
         pNetworkAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 

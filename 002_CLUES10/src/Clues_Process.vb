@@ -560,8 +560,6 @@ L0:
 
         pEnumFeatureSetup = pEnumFeature
 
-        Dim Sety As New SetClass
-        Sety = Nothing
 
         pMemoryRelFact = New MemoryRelationshipClassFactory
 

@@ -1576,8 +1576,6 @@ L0:
         ' ClearSelection.
         pNetworkAnalysisExtResults.ResultsAsSelection = True
 
-        Dim resultsAsSelection As Boolean
-        resultsAsSelection = pNetworkAnalysisExtResults.ResultsAsSelection
         pNetworkAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 
         map = Nothing

@@ -351,8 +351,6 @@ NextCommand:
             ' Results must become a feature selection, not drawn graphics, because Calc_NutrientC
             ' reads the map selection.
             .ResultsAsSelection = True
-            Dim bResultsAsSelect As Boolean
-            bResultsAsSelect = .ResultsAsSelection
             .CreateSelection(m_pResultJunctions, m_pResultEdges)
         End With
         rstr = "HydroEdge"

@@ -639,14 +639,7 @@ L0:
         pEnumFeatureSetup.AllFields = True
 
         'cycle through reaches
-        pFeature = pEnumFeature.Next
-        While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> esriFeatureType.esriFTComplexEdge
-            pFeature = pEnumFeature.Next
-        End While
-        If pFeature Is Nothing Then
-            pEnumFeature.Reset()
-            pFeature = pEnumFeature.Next
-        End If
+        pFeature = FirstComplexEdge(pEnumFeature)
 
         Dim pFields As IFields
 

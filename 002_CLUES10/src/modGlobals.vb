@@ -145,4 +145,20 @@ Module modGlobals
         If pCursor IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
     End Sub
 
+    ''' <summary>
+    ''' Moves a selection's enumerator to its first complex edge, whose class then gives the field
+    ''' indexes. With no complex edge selected it starts over and gives the first feature.
+    ''' </summary>
+    Public Function FirstComplexEdge(ByVal pEnumFeature As ESRI.ArcGIS.Geodatabase.IEnumFeature) As ESRI.ArcGIS.Geodatabase.IFeature
+        Dim pFeature As ESRI.ArcGIS.Geodatabase.IFeature = pEnumFeature.Next
+        Do While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTComplexEdge
+            pFeature = pEnumFeature.Next
+        Loop
+        If pFeature Is Nothing Then
+            pEnumFeature.Reset()
+            pFeature = pEnumFeature.Next
+        End If
+        Return pFeature
+    End Function
+
 End Module

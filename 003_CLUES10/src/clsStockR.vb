@@ -353,14 +353,7 @@ L0: MsgBox("Unexpected error:" & vbNewLine & Err.Description, , "SetNet")
         ' The enumerator must return every attribute so that NZREACH, HYDSEQ, REGCODE and SLOPE
         ' can be read.
         pEnumFeatureSetup.AllFields = True
-        pFeature = iEnumFeature.Next '******
-        Do While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTComplexEdge
-            pFeature = iEnumFeature.Next
-        Loop
-        If pFeature Is Nothing Then
-            iEnumFeature.Reset()
-            pFeature = iEnumFeature.Next
-        End If
+        pFeature = FirstComplexEdge(iEnumFeature) '******
         ' Field indexes come from the first selected complex edge's class and are reused for every
         ' feature, so all counted features must share that field layout.
         pFeatureClass = pFeature.Class
@@ -650,14 +643,7 @@ L0:
             g_abort = False
             iNumProc = 0
             pEnumFeatureSetup.AllFields = True
-            pFeature = pEnumFeature.Next
-            Do While Not pFeature Is Nothing AndAlso pFeature.FeatureType <> ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTComplexEdge
-                pFeature = pEnumFeature.Next
-            Loop
-            If pFeature Is Nothing Then
-                pEnumFeature.Reset()
-                pFeature = pEnumFeature.Next
-            End If
+            pFeature = FirstComplexEdge(pEnumFeature)
             pFeatureClass = pFeature.Class
             pFields = pFeatureClass.Fields
             ' As in Upd_SR, the field index comes from the first selected complex edge's class and is

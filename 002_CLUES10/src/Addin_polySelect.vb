@@ -312,19 +312,9 @@ Public Class Addin_polySelect
 
             pNetAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 
-            pTerminalLayer.Visible = False
-
-
-            ' Restores selectability taken away before SelectByShape.
-            layname = "nzcoast"
-            layer = GetLayerByNumber(pMap, layname)
-            pFeatureLayer2 = pMap.Layer(layer)
-            pFeatureLayer2.Selectable = True
-
-            layname = "catchment"
-            layer = GetLayerByNumber(pMap, layname)
-            pFeatureLayer2 = pMap.Layer(layer)
-            pFeatureLayer2.Selectable = True
+            ' Hides the terminal layer again and restores selectability taken away before
+            ' SelectByShape.
+            RestoreLayers(pMap, pTerminalLayer)
 
             GC.Collect()
 

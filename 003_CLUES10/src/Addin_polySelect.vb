@@ -342,19 +342,8 @@ Public Class Addin_polySelect
 
         pNetworkAnalysisExtResults.CreateSelection(m_pResultJunctions, m_pResultEdges)
 
-        'make terminal layer invisible again
-        pTerminalLayer.Visible = False
-
-        'ensure other layers are now re-selectable
-        sLayerName = "nzcoast"
-        lLayerID = GetLayerByNumber(pMap, sLayerName)
-        pFeatureLayer = pMap.Layer(lLayerID)
-        pFeatureLayer.Selectable = True
-
-        sLayerName = "catchment"
-        lLayerID = GetLayerByNumber(pMap, sLayerName)
-        pFeatureLayer = pMap.Layer(lLayerID)
-        pFeatureLayer.Selectable = True
+        'make terminal layer invisible again and other layers re-selectable
+        RestoreLayers(pMap, pTerminalLayer)
 
         System.GC.Collect()
 

@@ -93,7 +93,7 @@ namespace ESRI.ArcGIS.EditorExt
         [MethodImpl(MethodImplOptions.InternalCall)]
         void DefineFromControlPoints([In] bool NaturalNeighbor, [In] ref IPoint[] fromPoints, [In] ref IPoint[] toPoints, [In, MarshalAs(UnmanagedType.Interface)] IEnumGeometry identityLinks, [In, MarshalAs(UnmanagedType.Interface)] IEnvelope extent);
         [MethodImpl(MethodImplOptions.InternalCall), TypeLibFunc(TypeLibFuncFlags.FRestricted)]
-        void DefineFromControlPointsEx([In] bool NaturalNeighbor, [In] ref WKSPointZ[] fromPoints, [In] ref IPoint[] toPoints, [In, MarshalAs(UnmanagedType.Interface)] IEnumGeometry identityLinks, [In, MarshalAs(UnmanagedType.Interface)] IEnvelope extent);
+        void DefineFromControlPointsEx([In] bool NaturalNeighbor, [In] ref WKSPointZ[] fromPoints, [In] ref WKSPointZ[] toPoints, [In, MarshalAs(UnmanagedType.Interface)] IEnumGeometry identityLinks, [In, MarshalAs(UnmanagedType.Interface)] IEnvelope extent);
     }
 
     [ComImport, InterfaceType(ComInterfaceType.InterfaceIsIUnknown), Guid("AFB77C9C-C7DA-477E-BF22-E3B07EBD3F07")]

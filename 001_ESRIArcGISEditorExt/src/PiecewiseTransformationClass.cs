@@ -95,7 +95,7 @@ namespace ESRI.ArcGIS.EditorExt
         /// </summary>
         [MethodImpl(MethodImplOptions.InternalCall)]
         [TypeLibFunc(TypeLibFuncFlags.FRestricted)]
-        public virtual extern void DefineFromControlPointsEx(bool NaturalNeighbor, [In] ref WKSPointZ[] fromPoints, [In] ref IPoint[] toPoints, IEnumGeometry identityLinks, IEnvelope extent);
+        public virtual extern void DefineFromControlPointsEx(bool NaturalNeighbor, [In] ref WKSPointZ[] fromPoints, [In] ref WKSPointZ[] toPoints, IEnumGeometry identityLinks, IEnvelope extent);
 
         /// <summary>
         /// These overloads take a count and a reference to the first element rather than an array.
@@ -170,9 +170,8 @@ namespace ESRI.ArcGIS.EditorExt
         public virtual extern void DefineFromControlPoints(bool NaturalNeighbor, int numPoints, [In] ref IPoint fromPoints, [In] ref IPoint toPoints, IEnumGeometry identityLinks, IEnvelope extent);
 
         /// <summary>
-        /// This overload takes raw WKSPointZ structs for both the source and target points, unlike
-        /// the array-based Ex form, which takes IPoint targets. It is likewise restricted from
-        /// automation.
+        /// This overload takes raw WKSPointZ structs for both the source and target points, as the
+        /// array-based Ex form does. It is likewise restricted from automation.
         /// </summary>
         [MethodImpl(MethodImplOptions.InternalCall)]
         [TypeLibFunc(TypeLibFuncFlags.FRestricted)]

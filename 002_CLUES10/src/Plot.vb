@@ -345,9 +345,9 @@ errorhandler:
 
         strFile = ""
 
-        ' The .lyr file is resolved from the process's current directory, so it depends on what
-        ' that directory is at call time.
-        strfilepath = CurDir() & "\" & layer3
+        ' The .lyr file is read from the data folder the menu started in, whatever the current
+        ' directory is now.
+        strfilepath = g_path & "\" & layer3
 
         pgxFile = New GxLayerClass
         pgxFile.Path = strfilepath

@@ -684,9 +684,9 @@ NextOnew:
         Dim pGxlayer2 As IGxLayer
         Dim fname As String
         pGxlayer2 = pGxFile2
-        ' estuaries.lyr must be in the current directory and use a class-breaks renderer, or the
-        ' cast below fails.
-        fname = CurDir() & "\estuaries.lyr"
+        ' estuaries.lyr must be in the data folder and use a class-breaks renderer, or the cast
+        ' below fails.
+        fname = g_path & "\estuaries.lyr"
         pGxFile2.Path = fname
         Dim v_pGLayer As IGeoFeatureLayer
         v_pGLayer = pGxlayer2.Layer

@@ -43,7 +43,13 @@ Public Class ResultsTests
                         Dim menu = RunBoth("j15")
                         menu.RadioButton2.Checked = True
                         menu.cboPlot.SelectedItem = "pload"
-                        menu.btnPlot.PerformClick()
+                        ' A file dialog may have moved the current directory; the layer files stay in the data folder.
+                        Directory.SetCurrentDirectory(Path.GetTempPath())
+                        Try
+                            menu.btnPlot.PerformClick()
+                        Finally
+                            Directory.SetCurrentDirectory(program.DataFolder)
+                        End Try
                         menu.Close()
                         Dim catchment = DirectCast(Layer("catchment"), IGeoFeatureLayer)
                         Dim renderer = DirectCast(catchment.Renderer, ClassBreaksRendererClass)

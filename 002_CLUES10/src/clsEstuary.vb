@@ -596,7 +596,7 @@ L0:
                     pNO3Load = pNO3Load + (LoadN * NO3conc)
                     pLoadSum = pLoadSum + LoadP
                     'the flow is L/sec
-                    estuaryFLow = nextflow / 1000 ' convert to cumecs
+                    estuaryFLow = estuaryFLow + nextflow / 1000 ' convert to cumecs
 
                 End If
             End If

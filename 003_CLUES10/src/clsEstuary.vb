@@ -651,9 +651,9 @@ errHandler:
                         rawNutrientC += nLoad * NO3_fluxes
                         rawPhopsphorusC += pLoad
 
-                        ' The flow is replaced, not added, so the last start reach processed sets
-                        ' it. For example, 2500 l/s becomes 2.5 m3/s.
-                        totalFlow_m3s = streamflow / 1000
+                        ' The flows of the start reaches add up, as their loads do. For example,
+                        ' 2500 l/s becomes 2.5 m3/s.
+                        totalFlow_m3s += streamflow / 1000
 
                     End If
                 End If

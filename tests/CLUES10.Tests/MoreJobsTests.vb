@@ -37,27 +37,39 @@ Public Class MoreJobsTests
     <Fact>
     Public Sub J17_TheEstuaryConcentrationsFollowTheTracedLoadsAndTheDilution()
         program.Run(Sub()
-                        Dim menu = MenuOn("default")
+                        Dim check = Sub(inflows As Integer)
+                                        Dim menu = MenuOn("default")
+                                        menu.btnRun.PerformClick()
+                                        menu.cboEstuary.SelectedItem = "Sample Estuary"
+                                        menu.txtQflw.Text = "10"
+                                        menu.txtLo.Text = "50000000"
+                                        menu.txtPrism.Text = "20000000"
+                                        menu.txtFrac.Text = "0.3"
+                                        menu.btnEstuary.PerformClick()
+                                        menu.Close()
+                                        ' The reaches that start the estuary's inflow carry the loads and the flow that reach it.
+                                        Dim starts = Column("default", "STRTREACH").Where(Function(kv) kv.Value > 0).Select(Function(kv) kv.Key).ToList()
+                                        Assert.Equal(inflows, starts.Count)
+                                        Dim no3 = Column("estuaryreach_info4", "NO3_R"), inflow = Column("estuaryreach_info4", "inflow_l_s")
+                                        Dim nload = Column("default", "NLOAD"), pload = Column("default", "PLOAD")
+                                        Dim flow = starts.Sum(Function(r) inflow(r)) / 1000
+                                        Dim d, tr As Single
+                                        CLUES10.FortranInterop.CLUESestuary(1, 10, 50000000, 20000000, 0.3, d, tr)
+                                        Dim expectedN = (starts.Sum(Function(r) nload(r) * no3(r)) * 1000000000.0 / 31557600.0 / flow + 150 * (d - 1)) / d
+                                        Dim expectedP = (starts.Sum(Function(r) pload(r)) * 1000000000.0 / 31557600.0 / flow + 20 * (d - 1)) / d
+                                        Dim estuary = Layer("estuary").FeatureClass.Search(Nothing, False).NextFeature()
+                                        Assert.Equal(expectedN, CDbl(estuary.Value(estuary.Fields.FindField("NCONC"))), 3)
+                                        Assert.Equal(expectedP, CDbl(estuary.Value(estuary.Fields.FindField("PCONC"))), 3)
+                                        Assert.Equal("Nconc", DirectCast(DirectCast(Layer("estuary"), IGeoFeatureLayer).Renderer, IClassBreaksRenderer).Field)
+                                    End Sub
                         FlagOutlet()
-                        menu.btnRun.PerformClick()
-                        menu.cboEstuary.SelectedItem = "Sample Estuary"
-                        menu.txtQflw.Text = "10"
-                        menu.txtLo.Text = "50000000"
-                        menu.txtPrism.Text = "20000000"
-                        menu.txtFrac.Text = "0.3"
-                        menu.btnEstuary.PerformClick()
-                        menu.Close()
-                        ' The reaches that start the estuary's inflow carry the loads that reach it.
-                        Dim start = Column("default", "STRTREACH").Where(Function(kv) kv.Value > 0).Select(Function(kv) kv.Key).Single()
-                        Dim no3 = Column("estuaryreach_info4", "NO3_R")(start), flow = Column("estuaryreach_info4", "inflow_l_s")(start) / 1000
-                        Dim d, tr As Single
-                        CLUES10.FortranInterop.CLUESestuary(1, 10, 50000000, 20000000, 0.3, d, tr)
-                        Dim expectedN = (Column("default", "NLOAD")(start) * no3 * 1000000000.0 / 31557600.0 / flow + 150 * (d - 1)) / d
-                        Dim expectedP = (Column("default", "PLOAD")(start) * 1000000000.0 / 31557600.0 / flow + 20 * (d - 1)) / d
-                        Dim estuary = Layer("estuary").FeatureClass.Search(Nothing, False).NextFeature()
-                        Assert.Equal(expectedN, CDbl(estuary.Value(estuary.Fields.FindField("NCONC"))), 3)
-                        Assert.Equal(expectedP, CDbl(estuary.Value(estuary.Fields.FindField("PCONC"))), 3)
-                        Assert.Equal("Nconc", DirectCast(DirectCast(Layer("estuary"), IGeoFeatureLayer).Renderer, IClassBreaksRenderer).Field)
+                        check(1)
+                        ' Cut off by a barrier on 1005, 1001 and 1002 each start an inflow: their flows add up, as their loads do.
+                        program.Host.Press(Ids.Addin_clrSelect)
+                        ClickWith(Ids.Addin_Select, 1200, 7500)
+                        ClickWith(Ids.Addin_setBar2, 2800, 5500)
+                        check(2)
+                        program.Host.Press(Ids.Addin_clrSelect)
                     End Sub, expectMessages:=True)
         Assert.Equal("Run complete, use 'info' to veiw results", Dialogs.Messages.Last())
     End Sub

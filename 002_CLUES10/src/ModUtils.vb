@@ -556,7 +556,8 @@ L0:
 
 
     ''' <summary>
-    ''' Matches names without regard to case. Returns 0 when nothing matches, which is the same
+    ''' Matches names without regard to case. A layer inside a group layer has no map index of its
+    ''' own, so the group's index is returned. Returns 0 when nothing matches, which is the same
     ''' value as a match on the first top-level layer.
     ''' </summary>
     Public Function GetLayerByNumber(ByRef pMap As IMap, ByRef sLayerName As String) As Integer
@@ -577,7 +578,7 @@ L0:
             If TypeOf pMap.Layer(i) Is ESRI.ArcGIS.Carto.IGroupLayer Then
                 pGeoLayer = pMap.Layer(i)
                 For j = 0 To pGeoLayer.Count - 1
-                    If UCase(pGeoLayer.Layer(j).Name) = UCase(sLayerName) Then Return j
+                    If UCase(pGeoLayer.Layer(j).Name) = UCase(sLayerName) Then Return i
                 Next
             End If
         Next i

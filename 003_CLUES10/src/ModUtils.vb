@@ -521,8 +521,8 @@ ErrHandler:
     Public Function GetLayerByNumber(ByRef pMap As IMap, ByRef sLayerName As String) As Integer
 
         ' Names are compared ignoring case, and one level of group layers is checked. A top-level
-        ' match returns its map index. A match inside a group returns its position within that
-        ' group, which is not a map index. When nothing matches, 0 is returned, the same as for
+        ' match returns its map index. A match inside a group returns the group's map index, as
+        ' the layer has none of its own. When nothing matches, 0 is returned, the same as for
         ' the first layer.
         On Error GoTo ErrHandler2
         Dim pCmp As ICompositeLayer
@@ -538,7 +538,7 @@ ErrHandler:
                 pCmp = pMap.Layer(i)
                 For iComLay = 0 To pCmp.Count - 1
                     If UCase(pCmp.Layer(iComLay).Name) = UCase(sLayerName) Then
-                        GetLayerByNumber = iComLay
+                        GetLayerByNumber = i
                         Exit Function
                     End If
                 Next
